@@ -179,9 +179,9 @@ Module Main
 
       xmlSettingsReader.Close()
 
-      ' Make sure that both input and output path end with '\'
-      sInputFolder = sInputFolder.TrimEnd(Chr(92)) & Chr(92)
-      sOutputFolder = sOutputFolder.TrimEnd(Chr(92)) & Chr(92)
+      ' Make sure that both input and output path end with the directory separator ('\' on Windows)
+      sInputFolder = sInputFolder.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+      sOutputFolder = sOutputFolder.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
 
       ' Create InputPath and OutputPath if they do not exist
       If Not Directory.Exists(sInputFolder) Then Directory.CreateDirectory(sInputFolder)
