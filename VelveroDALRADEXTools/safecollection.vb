@@ -63,7 +63,7 @@ Public Class SafeCollection
     Private oLast As SafeCollectionEnum
     Private iCount As Integer = 0
 
-    Public Function Add(ByRef oNew As Object) As Boolean
+    Public Function Add(ByVal oNew As Object) As Boolean
         Dim oInternal As New SafeCollectionEnum(oNew)
         Dim oLastItem As SafeCollectionEnum
 
@@ -124,7 +124,7 @@ Public Class SafeCollection
         End SyncLock
     End Function
 
-    Public Function Remove(ByRef oRemove As Object) As Boolean
+    Public Function Remove(ByVal oRemove As Object) As Boolean
         Dim oCheck As SafeCollectionEnum
 
         If (oFirst Is Nothing) Then

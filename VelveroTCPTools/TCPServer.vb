@@ -299,7 +299,7 @@ Partial Public Class TCPServer
                     LogWrite("Client access denied " & oTCP.RemoteIP & ":" & CStr(oTCP.RemotePort))
                     oTCP.Quit()
                     Return
-                ElseIf Setting.MaxClientCount > 0 AndAlso arrTCPClient.Count > Setting.MaxClientCount Then
+                ElseIf Setting.MaxClientCount > 0 AndAlso arrTCPClient.Count >= Setting.MaxClientCount Then
                     oStats.ThreadListenPoolFull += 1
                     LogWrite("Client pool full(" & CStr(Setting.MaxClientCount) & ")")
                     oTCP.Quit()
