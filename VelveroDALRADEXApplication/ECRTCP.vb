@@ -75,13 +75,13 @@ Public Class ECRTCP
 #End Region
 
 #Region "IApplication"
-	Public Event CommandConnectionNoResponse(ByVal sConnectionName As String, ByVal lConnectionID As Long) Implements IApplication.CommandConnectionNoResponse
-	Public Event CommandConnection(ByVal sConnectionName As String, ByVal lConnectionID As Long) Implements IApplication.CommandConnection
+	Public Event CommandConnectionNoResponse(ByVal lConnectionID As Long, ByVal iApplicationID As Integer, ByVal oCommand As IMTMSCommand) Implements IApplication.CommandConnectionNoResponse
+	Public Event CommandConnection(ByVal lConnectionID As Long, ByVal iApplicationID As Integer, ByRef oCommand As IMTMSCommand, ByRef oResponse As IMTMSResponse) Implements IApplication.CommandConnection
 
 
 	Private WithEvents oTCPEvent As TCPClient
 
-	Public Event CommandRedirect(ByVal sConnectionName As String, ByVal lConnectionID As Long, ByVal iTargetAppID As Integer) Implements IApplication.CommandRedirect
+	Public Event CommandRedirect(ByVal iTargetAppID As Integer, ByVal iSourceAppID As Integer, ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand, ByRef oResponse As IMTMSResponse) Implements IApplication.CommandRedirect
 
 	''' <summary>
 	''' Process a command
@@ -462,7 +462,7 @@ Public Class ECRTCP
 	End Function
 #End Region
 
-	Private Sub oTCP_Message(ByRef oSender As TCPClient, ByVal sMessage As String) Handles oTCPEvent.Message
+	Private Sub oTCP_Message(ByVal oSender As TCPClient, ByVal sMessage As String) Handles oTCPEvent.Message
 		Log.Write(sMessage, oSender.ConnectionID)
 	End Sub
 

@@ -25,6 +25,7 @@ Public Class ManCommand
         Big = &H8
         BigReply = &H9
         BigLinkControl = &HA
+        ClientLink = &HA                ' the host's link control to a tunnel client
         Tunnel = &HB
         TunnelReply = &HC
         TunnelNoReply = &HD

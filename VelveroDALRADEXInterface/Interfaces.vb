@@ -75,6 +75,7 @@ End Interface
 
 ''' <summary>A job that a scheduler client hands to the host, to be executed at ExecuteTime.</summary>
 Public Interface ISchedulerJob
+    ReadOnly Property Client() As ISchedulerClient
     ReadOnly Property JobID() As Integer
     ReadOnly Property ExecuteTime() As Date
 End Interface

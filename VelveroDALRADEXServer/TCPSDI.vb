@@ -14,8 +14,8 @@ Implements IServer, IStatProvider, ISettingsProvider, ISettings
 
  Public Event ConnectionClose(ByVal sConnection As String, ByVal lConnectionID As Long) Implements IServer.ConnectionClose
  Public Event ConnectionOpen(ByRef sConnection As String, ByRef lConnectionID As Long) Implements IServer.ConnectionOpen
- Public Event CommandConnection(ByVal iApplicationID As Integer, ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand, ByRef oResponse As IMTMSResponse) Implements IServer.CommandConnection
- Public Event CommandConnectionNoResponse(ByVal iApplicationID As Integer, ByVal lConnectionID As Long, ByVal oCommand As IMTMSCommand) Implements IServer.CommandConnectionNoResponse
+ Public Event CommandConnection(ByVal lConnectionID As Long, ByVal iApplicationID As Integer, ByRef oCommand As IMTMSCommand, ByRef oResponse As IMTMSResponse) Implements IServer.CommandConnection
+ Public Event CommandConnectionNoResponse(ByVal lConnectionID As Long, ByVal iApplicationID As Integer, ByVal oCommand As IMTMSCommand) Implements IServer.CommandConnectionNoResponse
  Public Event CommandApplication(ByVal iApplicationID As Integer, ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand, ByRef oResponse As IMTMSResponse) Implements IServer.CommandApplication
 
  Private ReadOnly Log As New LogWriter("ServerTCPSDI.Server", sDefaultShortName)

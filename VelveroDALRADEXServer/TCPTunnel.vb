@@ -360,8 +360,8 @@ Public Class TCPTunnel
     Private Sub oServer_ClientTimeout(ByVal oTCP As Velvero.TCPTools.TCPClient) Handles oServer.ClientTimeout
         Try
             oTCP.TimeOut = Setting.ClientTimeout
-            Dim oLinkControl As New Velvero.DALRADEXTools.ManCommand
-            oLinkControl.PacketType = Velvero.DALRADEXTools.ManCommand.ePacketType.LinkControl
+            Dim oLinkControl As New ManCommand
+            oLinkControl.PacketType = ManCommand.ePacketType.LinkControl
             oLinkControl.ACUFrame = False
             oTCP.Send(oLinkControl.PacketGet)
             oStats.LinkControlSend += 1
@@ -369,6 +369,27 @@ Public Class TCPTunnel
         Catch
             Log.AppError(System.Reflection.MethodInfo.GetCurrentMethod.Name)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Runs until ServerStop clears ThreadTimeout: counts each check and drops the tunnels whose
+    ''' connection has closed.
+    ''' </summary>
+    Private Sub ThreadCheckTimeouts()
+        Do While Thread.CurrentThread Is ThreadTimeout
+            Try
+                oStats.CheckTimeouts += 1
+                For Each oTunnel As Tunnel In arrTunnel
+                    If Not oTunnel.Client.IsConnected Then
+                        arrTunnel.Remove(oTunnel)
+                        Log.Write("Tunnel removed", oTunnel.Client.ConnectionID)
+                    End If
+                Next
+            Catch
+                Log.AppError(System.Reflection.MethodInfo.GetCurrentMethod.Name)
+            End Try
+            Thread.Sleep(1000)
+        Loop
     End Sub
 
 #End Region

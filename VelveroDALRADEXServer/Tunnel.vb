@@ -56,7 +56,7 @@ Friend Class Tunnel
                 RaiseEvent CommandConnection(oPacket.Connection, oPacket.ApplicationType, oCommand, oResponse)
             End If
             oSender.TimeOut = 0
-            oPacket.PacketType = ManCommand.ePacketType.ReplyWithData
+            oPacket.PacketType = ManCommand.ePacketType.TunnelReply
             oPacket.Status = oResponse.Status
             oPacket.Data = oResponse.Data
             oSender.Send(oPacket.PacketGet())
@@ -118,7 +118,7 @@ Friend Class Tunnel
 
 
             If Not bReceiveReply Then
-                oUDPCommand.PacketType = ManCommand.ePacketType.CommandNoReply
+                oUDPCommand.PacketType = ManCommand.ePacketType.TunnelNoReply
                 If oClient.Send(oUDPCommand.PacketGet()) Then
                     Return DALRADEXInterface.DALRADEXResponse.Status_OK
                 Else
@@ -126,7 +126,7 @@ Friend Class Tunnel
                 End If
             End If
 
-            oUDPCommand.PacketType = ManCommand.ePacketType.CommandWithReply
+            oUDPCommand.PacketType = ManCommand.ePacketType.Tunnel
 
             oPool = New CommandPool(oUDPCommand.CommandNumber, False)
 
@@ -179,7 +179,7 @@ Friend Class Tunnel
             End If
 
 
-            If arrBuffer(0) <> &HF1 OrElse arrBuffer(1) <> &HF1 OrElse arrBuffer(2) <> &HF1 OrElse arrBuffer(3) < ManCommand.ePacketType.ClientLink OrElse arrBuffer(3) > ManCommand.ePacketType.ReplyWithData Then
+            If arrBuffer(0) <> &HF1 OrElse arrBuffer(1) <> &HF1 OrElse arrBuffer(2) <> &HF1 OrElse arrBuffer(3) < ManCommand.ePacketType.ClientLink OrElse arrBuffer(3) > ManCommand.ePacketType.TunnelReply Then
                 oSender.Receive(1)
                 Log.Write("Receive2 Byte before header " & GeneralConvert.Byte2Hex(arrBuffer(0)), oSender.ConnectionID)
                 Return Nothing
@@ -217,7 +217,7 @@ Friend Class Tunnel
             Dim oPacket As ManCommand = ReceivePacket(oSender)
             If oPacket Is Nothing Then Exit Sub
 
-            If oPacket.PacketType = ManCommand.ePacketType.CommandWithReply Then          '=11
+            If oPacket.PacketType = ManCommand.ePacketType.Tunnel Then          '=11
 
                 If oPacket.Command = 370004 Then
                     Dim oData As New ByteArray(oPacket.Data)
@@ -232,7 +232,7 @@ Friend Class Tunnel
 
                 If oPacket.ApplicationType = 20910 AndAlso TCPTunnel.lActiveConnectionID <> oSender.ConnectionID AndAlso oPacket.Command <> 1101 Then
                     Dim oReply As New ManCommand
-                    oReply.PacketType = ManCommand.ePacketType.ReplyWithData  '=12
+                    oReply.PacketType = ManCommand.ePacketType.TunnelReply  '=12
                     oReply.CommandNumber = oPacket.CommandNumber
                     oReply.ApplicationType = oPacket.ApplicationType
                     oReply.Command = oPacket.Command
@@ -247,7 +247,7 @@ Friend Class Tunnel
                     oExec.Command(oSender, oPacket)
                 End If
             Else
-                If oPacket.PacketType = ManCommand.ePacketType.ReplyWithData Then
+                If oPacket.PacketType = ManCommand.ePacketType.TunnelReply Then
                     Dim oPool As CommandPool
                     For Each oPool In arrCommandPool
                         If oPool.CommandNumber = oPacket.CommandNumber Then

@@ -78,17 +78,23 @@ End Class
 Public Class SchedulerJob
     Implements ISchedulerJob
 
-    Public ReadOnly Client As ISchedulerClient
     Public ReadOnly Data As Object
+    Private ReadOnly oClient As ISchedulerClient
     Private ReadOnly iJobID As Integer
     Private ReadOnly oExecuteTime As Date
 
     Public Sub New(ByVal oClient As ISchedulerClient, ByVal iJobID As Integer, ByVal oExecuteTime As Date, ByVal oData As Object)
-        Client = oClient
+        Me.oClient = oClient
         Me.iJobID = iJobID
         Me.oExecuteTime = oExecuteTime
         Data = oData
     End Sub
+
+    Public ReadOnly Property Client() As ISchedulerClient Implements ISchedulerJob.Client
+        Get
+            Return oClient
+        End Get
+    End Property
 
     Public ReadOnly Property JobID() As Integer Implements ISchedulerJob.JobID
         Get

@@ -41,3 +41,54 @@ Public Module Run
     End Function
 
 End Module
+
+''' <summary>
+''' The server program started under Mono with a settings file that a test writes; its output
+''' lines are kept. Disposing it ends its input, which stops it.
+''' </summary>
+Public Class ServerProcess
+    Implements IDisposable
+
+    Public ReadOnly Folder As String = TempFolder()
+    Private ReadOnly oProcess As Process
+    Private ReadOnly arrLines As New List(Of String)
+
+    ''' <summary>sModules: the module elements of the settings file.</summary>
+    Public Sub New(ByVal sModules As String, Optional ByVal sRootAttributes As String = "")
+        Dim sSettings As String = Path.Combine(Folder, "server.xml")
+        File.WriteAllText(sSettings, "<DALRADEXServer " & sRootAttributes & ">" & sModules & "</DALRADEXServer>")
+        Dim oInfo As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "VelveroDALRADEXServer.exe") & """ """ & sSettings & """")
+        oInfo.WorkingDirectory = Folder
+        oInfo.UseShellExecute = False
+        oInfo.RedirectStandardInput = True
+        oInfo.RedirectStandardOutput = True
+        oProcess = Process.Start(oInfo)
+        AddHandler oProcess.OutputDataReceived, Sub(oSender, e)
+                                                    If e.Data IsNot Nothing Then SyncLock arrLines : arrLines.Add(e.Data) : End SyncLock
+                                                End Sub
+        oProcess.BeginOutputReadLine()
+        WaitFor("Server Start")
+    End Sub
+
+    Public Function Lines() As List(Of String)
+        SyncLock arrLines
+            Return New List(Of String)(arrLines)
+        End SyncLock
+    End Function
+
+    ''' <summary>Waits up to 10 s for an output line that contains sText.</summary>
+    Public Function WaitFor(ByVal sText As String) As Boolean
+        Dim oEnd As Date = Now.AddSeconds(10)
+        Do Until Lines().Exists(Function(sLine) sLine.Contains(sText))
+            If Now > oEnd Then Return False
+            Threading.Thread.Sleep(20)
+        Loop
+        Return True
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        oProcess.StandardInput.Close()
+        If Not oProcess.WaitForExit(10000) Then oProcess.Kill()
+    End Sub
+
+End Class
