@@ -14,9 +14,9 @@ Public Class ECRInterface
 #Region "Declarations"
 
     Public Event ScheduleJob(ByRef oJob As ISchedulerJob) Implements ISchedulerClient.ScheduleJob
-    Public Event CommandConnection(ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand, ByRef oRsp As IMTMSResponse) Implements IApplication.CommandConnection
+    Public Event CommandConnection(ByVal lConnectionID As Long, ByVal iApplicationID As Integer, ByRef oCommand As IMTMSCommand, ByRef oRsp As IMTMSResponse) Implements IApplication.CommandConnection
     Public Event CommandRedirect(ByVal iAppID As Integer, ByVal iAppInst As Integer, ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand, ByRef oRsp As IMTMSResponse) Implements IApplication.CommandRedirect
-    Public Event CommandConnectionNoResponse(ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand) Implements IApplication.CommandConnectionNoResponse
+    Public Event CommandConnectionNoResponse(ByVal lConnectionID As Long, ByVal iApplicationID As Integer, ByVal oCommand As IMTMSCommand) Implements IApplication.CommandConnectionNoResponse
 
     Private Const iDefaultApplicationID As Integer = 20900
     Private Const sDefaultShortName As String = "AppECR"
@@ -947,7 +947,7 @@ Public Class ECRInterface
         End Try
     End Function
 
-    Public Sub NotifyConnectionClose(ByVal sConnectioName As String, ByVal lConnectionID As Long) Implements IApplication.NotifyConnectionClosed
+    Public Sub NotifyConnectionClose(ByVal sConnectioName As String, ByVal lConnectionID As Long) Implements IApplication.NotifyConnectionClose
         'Do nothing
     End Sub
 
@@ -2588,9 +2588,9 @@ Public Class ECRInterface
             ' Framing is set before PacketSet, matching what MakeCommand uses for requests.
             oMan.ACUFrame = Setting.ACUFrame
             oMan.PacketSet(sData)
-            ' Only Type2 and Type0 replies are accepted. Any other type makes
+            ' Only NormalNew and Normal replies are accepted. Any other type makes
             ' SendReceiveCommand return False.
-            If (oMan.PacketType = ManCommand.ePacketType.Type2) Or (oMan.PacketType = ManCommand.ePacketType.Type0) Then
+            If (oMan.PacketType = ManCommand.ePacketType.NormalNew) Or (oMan.PacketType = ManCommand.ePacketType.Normal) Then
                 Return oMan
             Else
                 Log.Write("Packet type not supported")

@@ -9,13 +9,14 @@ Public Class ServerTests
     Private ReadOnly iSDIPort As Integer = FreePort()
     Private ReadOnly iTunnelPort As Integer = FreePort()
 
-    Private Function Servers(Optional ByVal sSDISettings As String = "") As String
+    Public Function Servers(Optional ByVal sSDISettings As String = "") As String
         Return "<module class=""Velvero.DALRADEX.Server.TCPSDI""><setting setting=""ServerIP"" value=""127.0.0.1""/><setting setting=""ServerPort"" value=""" & iSDIPort & """/>" & sSDISettings & "</module>" &
                "<module class=""Velvero.DALRADEX.Server.TCPTunnel""><setting setting=""ServerIP"" value=""127.0.0.1""/><setting setting=""ServerPort"" value=""" & iTunnelPort & """/></module>"
     End Function
 
-    Public Shared Function TestModule(ByVal iApplicationID As Integer) As String
-        Return "<module class=""Velvero.Tests.TestModule"" assembly=""" & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Tests.dll") & """><setting setting=""ApplicationID"" value=""" & iApplicationID & """/></module>"
+    Public Shared Function TestModule(ByVal iApplicationID As Integer, Optional ByVal sReply As String = "") As String
+        Return "<module class=""Velvero.Tests.TestModule"" assembly=""" & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Tests.dll") & """><setting setting=""ApplicationID"" value=""" & iApplicationID & """/>" &
+               "<setting setting=""Reply"" value=""" & sReply & """/></module>"
     End Function
 
     ''' <summary>A terminal on TCPTunnel: it asks with a Tunnel packet and reads the TunnelReply.</summary>
@@ -41,7 +42,7 @@ Public Class ServerTests
         End Function
     End Class
 
-    Private Shared Function Bytes(ByVal ParamArray arrParts() As Object) As Byte()
+    Public Shared Function Bytes(ByVal ParamArray arrParts() As Object) As Byte()
         Dim oBytes As New ByteArray
         For Each oPart As Object In arrParts
             If TypeOf oPart Is String Then oBytes.Append(GeneralConvert.String2Bytes(CStr(oPart))) Else oBytes.Append(oPart)

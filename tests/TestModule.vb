@@ -2,14 +2,16 @@ Imports System.Xml
 Imports Velvero.DALRADEXInterface
 
 ''' <summary>
-''' A test's application for the server to load: it logs the connections it hears of, and answers
-''' a command with its number and data, status 0.
+''' A test's application for the server to load: it logs the connections it hears of and the
+''' commands it gets, and answers a command with status 0 and its Reply setting (hex), else with
+''' the command's data.
 ''' </summary>
 Public Class TestModule
     Implements IApplication, ISettings
 
     Private oLog As ILog
     Private iApplicationID As Integer
+    Private sReply As String = ""
 
     Public Event CommandRedirect(ByVal iTargetApplicationID As Integer, ByVal iSourceApplicationID As Integer, ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand, ByRef oResponse As IMTMSResponse) Implements IApplication.CommandRedirect
     Public Event CommandConnection(ByVal lConnectionID As Long, ByVal iApplicationID As Integer, ByRef oCommand As IMTMSCommand, ByRef oResponse As IMTMSResponse) Implements IApplication.CommandConnection
@@ -40,7 +42,8 @@ Public Class TestModule
 
     Public Function Command(ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand) As IMTMSResponse Implements IApplication.Command
         oLog.Write("command " & CStr(oCommand.Command) & " " & BitConverter.ToString(If(oCommand.Data, {})), "Test" & CStr(iApplicationID), lConnectionID)
-        Return New DALRADEXResponse(0, oCommand.Data)
+        If sReply = "" Then Return New DALRADEXResponse(0, oCommand.Data)
+        Return New DALRADEXResponse(0, Velvero.DALRADEXTools.GeneralConvert.Hex2Bytes(sReply))
     End Function
 
     Public Sub NotifyConnectionOpen(ByVal sConnectionName As String, ByVal lConnectionID As Long) Implements IApplication.NotifyConnectionOpen
@@ -64,7 +67,7 @@ Public Class TestModule
     End Function
 
     Public Function List() As String() Implements ISettings.List
-        Return {"ApplicationID"}
+        Return {"ApplicationID", "Reply"}
     End Function
 
     Public Function Read(ByVal sSetting As String) As Object Implements ISettings.Read
@@ -75,6 +78,7 @@ Public Class TestModule
         Select Case LCase(sSetting)
             Case "log" : oLog = CType(oValue, ILog)
             Case "applicationid" : iApplicationID = CInt(oValue)
+            Case "reply" : sReply = CStr(oValue)
             Case Else : Return False
         End Select
         Return True
