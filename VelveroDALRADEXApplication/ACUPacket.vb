@@ -10,7 +10,7 @@ Public Class ACUPacket
         Dim sBuffer As New ByteArray
         Dim nChk As Byte = 0
 
-        sBuffer.Append(2)
+        sBuffer.Append(CByte(2))
         For i = 0 To arrData.Length - 1
             ' Data bytes equal to 0x10 or 0x03 get a 0x10 prefix so a reader never takes them for
             ' the end marker. 0x02 is not escaped.
@@ -42,7 +42,7 @@ Public Class ACUPacket
         Dim sBuffer As New ByteArray
         Dim nChk As Byte = 0
 
-        sBuffer.Append(2)
+        sBuffer.Append(CByte(2))
         For i = 0 To arrData.Length - 1
             If arrData(i) = &H10 Then
                 sBuffer.Append(CByte(&H10))

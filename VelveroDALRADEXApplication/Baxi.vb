@@ -89,9 +89,9 @@ Public Class Baxi
     Private HostConnectionSequenceNumber As Integer
 
 #Region "Events"
-    Public Event CommandConnectionNoResponse(ByVal lConnectionID As Long) Implements DALRADEXInterface.IApplication.CommandConnectionNoResponse
+    Public Event CommandConnectionNoResponse(ByVal lConnectionID As Long, ByVal iApplicationID As Integer, ByVal oCommand As DALRADEXInterface.IMTMSCommand) Implements DALRADEXInterface.IApplication.CommandConnectionNoResponse
     Public Event ScheduleJob(ByRef oJob As Velvero.DALRADEXInterface.ISchedulerJob) Implements DALRADEXInterface.ISchedulerClient.ScheduleJob
-    Public Event CommandConnection(ByVal lConnectionID As Long, ByVal oCommand As DALRADEXInterface.IMTMSCommand) Implements DALRADEXInterface.IApplication.CommandConnection
+    Public Event CommandConnection(ByVal lConnectionID As Long, ByVal iApplicationID As Integer, ByRef oCommand As DALRADEXInterface.IMTMSCommand, ByRef oResponse As DALRADEXInterface.IMTMSResponse) Implements DALRADEXInterface.IApplication.CommandConnection
     Public Event CommandRedirect(ByVal lApplicationIDFrom As Integer, ByVal lApplicationIDTo As Integer, ByVal lConnectionID As Long, ByRef oCommand As DALRADEXInterface.IMTMSCommand, ByRef oResponse As DALRADEXInterface.IMTMSResponse) Implements DALRADEXInterface.IApplication.CommandRedirect
 #End Region
 
@@ -369,7 +369,7 @@ Public Class Baxi
         Dim oResponse As IMTMSResponse
         Try
             Dim sResponse As String = DialogMessage.DialogSelectList_YesNo(sDisplayText, Setting.MTMSID, 1, GetTextByEnum(eMessages.Yes), 2, GetTextByEnum(eMessages.No))
-            Dim command As DALRADEXCommand = New DALRADEXCommand(DALRADEXTools.ManCommand.ePacketType.DialogSelectList)
+            Dim command As DALRADEXCommand = New DALRADEXCommand(ManCommand.ePacketType.DialogSelectList)
             command.Data = GeneralConvert.String2Bytes(sResponse)
             'Send selection to dialog
             RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, CLng(0), command, oResponse)
@@ -401,7 +401,7 @@ Public Class Baxi
         Dim oResponse As IMTMSResponse
         Try
             Dim sResponse As String = DialogMessage.DialogInput_YesNo(sDisplayText, inputLen, Setting.MTMSID, 1, GetTextByEnum(eMessages.Continue), 2, GetTextByEnum(eMessages.Cancel))
-            Dim command As DALRADEXCommand = New DALRADEXCommand(DALRADEXTools.ManCommand.ePacketType.DialogInput)
+            Dim command As DALRADEXCommand = New DALRADEXCommand(ManCommand.ePacketType.DialogInput)
             command.Data = GeneralConvert.String2Bytes(sResponse)
             'Send selection to dialog
             RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, CLng(0), command, oResponse)
@@ -497,11 +497,11 @@ Public Class Baxi
             If Setting.DebugMode Then Log.Write(oCommand.DebugMessage)
             oStats.Command = oStats.Command + 1
             Select Case oCommand.Command
-                Case DALRADEXTools.ManCommand.ePacketType.DALRADEX_MAN_C ' 10
+                Case ManCommand.ePacketType.DALRADEX_MAN_C ' 10
                     'Unpack ManCommand
                     Dim oManCommand As New ManCommand(oCommand.Data)
                     Select Case oManCommand.Command
-                        Case DALRADEXTools.ManCommand.ePacketType.DALRADEX_MAN_Cprotected ' 222
+                        Case ManCommand.ePacketType.DALRADEX_MAN_Cprotected ' 222
                             ClearTransactionData()
                             'Unpack TAGs
                             oTagsFromECR.MessagePut(oManCommand.Data)
@@ -568,7 +568,7 @@ Public Class Baxi
                                     oTagsToECR.MessageGet(arrData)
                                     Return ReturnManCommandOK(arrData)
                             End Select
-                        Case DALRADEXTools.ManCommand.ePacketType.Wait_OK_Response ' 251
+                        Case ManCommand.ePacketType.Wait_OK_Response ' 251
                             ' Device attributes go to the ITU once, on the first
                             ' Wait_OK_Response. If the send fails the flag stays False, and
                             ' the send is retried on the next one.
@@ -587,7 +587,7 @@ Public Class Baxi
                             If Not SendAdminCMSG(eAdminCMSG.Interrupt) Then Return DALRADEXResponse.Status_FAILED
                             Return ReturnManCommandOK(Nothing)
                     End Select
-                Case DALRADEXTools.ManCommand.ePacketType.AdminReady ' 15
+                Case ManCommand.ePacketType.AdminReady ' 15
                     If Not SendAdminReady() Then Return DALRADEXResponse.Status_FAILED
                     Return DALRADEXResponse.Status_OK
                 Case 6001 'Host message to ITU, unpack data message
@@ -958,7 +958,7 @@ Public Class Baxi
                         ' Codes "1" and "1004" make the GUI send DeandCancel before the text
                         ' is shown.
                         If iCode = "1" AndAlso iCode2 = "1004" Then
-                            oTMP = New DALRADEXInterface.DALRADEXCommand(DALRADEXTools.ManCommand.ePacketType.DeandCancel)
+                            oTMP = New DALRADEXInterface.DALRADEXCommand(ManCommand.ePacketType.DeandCancel)
                             RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, oTMP, oResp)
                             If oResp.Status <> DALRADEXInterface.DALRADEXStatus.Status_OK Then Log.Write("Deny cancellation failed")
                         End If
@@ -1147,14 +1147,13 @@ Public Class Baxi
             ' declined replies return cleaned receipts.
             If oTagsToECR.ReadTAG(eTag2Tag(eTag.CustomerReceipt), arrTMP) Then
                 arrTMP = RemoveReceiptLineChanges(arrTMP)
-                ' ReDim Preserve to the same upper bound keeps the length unchanged, so the
-                ' final byte of the cleaned receipt is overwritten with 0.
-                If arrTMP IsNot Nothing Then ReDim Preserve arrTMP(UBound(arrTMP)) : arrTMP(UBound(arrTMP)) = 0
+                ' Grows the array by one byte and stores a 0 terminator after the receipt text.
+                If arrTMP IsNot Nothing Then ReDim Preserve arrTMP(UBound(arrTMP) + 1) : arrTMP(UBound(arrTMP)) = 0
                 oTagsToECR.WriteTAG(eTag2Tag(eTag.CustomerReceipt), arrTMP)
             End If
             If oTagsToECR.ReadTAG(eTag2Tag(eTag.ControlReceipt), arrTMP) Then
                 arrTMP = RemoveReceiptLineChanges(arrTMP)
-                If arrTMP IsNot Nothing Then ReDim Preserve arrTMP(UBound(arrTMP)) : arrTMP(UBound(arrTMP)) = 0
+                If arrTMP IsNot Nothing Then ReDim Preserve arrTMP(UBound(arrTMP) + 1) : arrTMP(UBound(arrTMP)) = 0
                 oTagsToECR.WriteTAG(eTag2Tag(eTag.ControlReceipt), arrTMP)
             End If
             ' Only a space (approved) or '!' (declined) sets TransactionStatus. A declined
@@ -1372,7 +1371,7 @@ Public Class Baxi
         Try
             Dim sResponse As String = DialogMessage.DialogText(sDisplayText, Setting.MTMSID)
             Dim oResponse As IMTMSResponse
-            Dim command As DALRADEXCommand = New DALRADEXCommand(DALRADEXTools.ManCommand.ePacketType.DALRADEX_MAN_PROMPTSETDATA)
+            Dim command As DALRADEXCommand = New DALRADEXCommand(ManCommand.ePacketType.DALRADEX_MAN_PROMPTSETDATA)
             command.Data = GeneralConvert.String2Bytes(sResponse)
             RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, CLng(0), command, oResponse)
             'Evaluate the response from the enduser
@@ -1534,9 +1533,9 @@ Public Class Baxi
             End If
             If oTCP Is Nothing Then Return False
             If oTCP.IsConnected = False Then
-                Log.Debug("Connect " & Setting.ServerIP & ":" & CStr(Setting.ServerPort()))
+                Log.Debug("Connect " & Setting.ServerIP & ":" & CStr(Setting.ServerPort))
                 oStats.Connect = oStats.Connect + 1
-                If oTCP.Connect(Setting.ServerIP, Setting.ServerPort()) = False Then
+                If oTCP.Connect(Setting.ServerIP, Setting.ServerPort) = False Then
                     oStats.ConnectFailed = oStats.ConnectFailed + 1
                     Log.Write("Unable to connect " & Setting.ServerIP & ":" & CStr(Setting.ServerPort))
                     oResponse.Append(ErrorCommandFromECRToITUFrameHeader) 'I1520000000
@@ -1560,7 +1559,7 @@ Public Class Baxi
                 oStats.ReceiveResponseTimeout = oStats.ReceiveResponseTimeout + 1
                 Log.Write("Wait Response Timeout.")
                 oResponse.Append(ErrorCommandFromECRToITUFrameHeader) 'I1520000000
-                oResponse.Append(49) '"1"
+                oResponse.Append(CByte(49)) '"1"
                 Return True
             End If
             ' The bank prefixes each reply with a 2-byte length, which must arrive within
@@ -1572,7 +1571,7 @@ Public Class Baxi
                 oStats.ReceiveResponseTimeout2 = oStats.ReceiveResponseTimeout2 + 1
                 Log.Write("Wait Response Timeout2")
                 oResponse.Append(ErrorCommandFromECRToITUFrameHeader) 'I1520000000
-                oResponse.Append(49) '"1"
+                oResponse.Append(CByte(49)) '"1"
                 Return True
             End If
             oResponse.Append(HostToITUFrameHeader) 'I1120000000
@@ -1622,15 +1621,15 @@ Public Class Baxi
                         'Skipping comments
                     Case "deviceattribute"
                         Dim dev As New DevAttr
-                        dev.ID = oNode.Attributes.Item("ID").Value
-                        dev.Name = oNode.Attributes.Item("name").Value
-                        dev.Value = oNode.Attributes.Item("value").Value
-                        If Not oNode.Attributes.Item("type") Is Nothing Then
+                        dev.ID = oNode.Attributes.ItemOf("ID").Value
+                        dev.Name = oNode.Attributes.ItemOf("name").Value
+                        dev.Value = oNode.Attributes.ItemOf("value").Value
+                        If Not oNode.Attributes.ItemOf("type") Is Nothing Then
                             ' The attribute reached after four length-bearing typed entries in
                             ' the current group of five takes the terminal's MTMSID as its
                             ' value.
                             If lineCount = 4 Then dev.Value = Setting.MTMSID
-                            Dim value As String = oNode.Attributes.Item("type").Value
+                            Dim value As String = oNode.Attributes.ItemOf("type").Value
                             If value.ToLower() = "binary" Then
                                 Dim val As String = dev.Value
                                 ' A "binary" value is parsed as base 2 into one character; for
@@ -1638,8 +1637,8 @@ Public Class Baxi
                                 Dim Val2 As Byte = Convert.ToByte(val, 2)
                                 dev.Value = Convert.ToChar(Val2)
                             End If
-                            If Not oNode.Attributes.Item("length") Is Nothing Then
-                                value = oNode.Attributes.Item("length").Value
+                            If Not oNode.Attributes.ItemOf("length") Is Nothing Then
+                                value = oNode.Attributes.ItemOf("length").Value
                                 Dim bytes As Byte = Convert.ToByte(value, 10)
                                 ' Short values add their shortfall to a running space count.
                                 ' Long values are cut to the declared length.
@@ -1693,7 +1692,7 @@ Public Class Baxi
             If oNode Is Nothing Then Log.Write("LoadMessages: Messages not found") : Return Nothing
             ' A version mismatch is only logged, but a missing ApplicationVersion attribute
             ' fails the whole load.
-            If oNode.Attributes.Item("ApplicationVersion").Value <> GetAssemplyVersion() Then Log.Write("Differerence in parameter and assembly version.")
+            If oNode.Attributes.ItemOf("ApplicationVersion").Value <> GetAssemplyVersion() Then Log.Write("Differerence in parameter and assembly version.")
             For Each oNode In oNode.ChildNodes
                 Select Case LCase(oNode.Name)
                     Case "#comment"
@@ -1701,9 +1700,9 @@ Public Class Baxi
                     Case "message"
                         Dim msg As New Message
                         ' Only messages for Setting.Language are kept.
-                        If oNode.Attributes.Item("Language").Value = Setting.Language Then
-                            msg.ID = CInt(oNode.Attributes.Item("Id").Value)
-                            msg.Value = oNode.Attributes.Item("Value").Value
+                        If oNode.Attributes.ItemOf("Language").Value = Setting.Language Then
+                            msg.ID = CInt(oNode.Attributes.ItemOf("Id").Value)
+                            msg.Value = oNode.Attributes.ItemOf("Value").Value
                             arrMessages.Add(msg)
                         End If
                     Case Else

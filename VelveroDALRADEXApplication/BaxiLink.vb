@@ -7,8 +7,8 @@ Imports System.Text
 Public Class BaxiLink
 Implements IApplication, IStatProvider, ISettingsProvider, ISettings
     Private WithEvents oPed As New RSTools.RSClient
-    Public Event CommandConnection(ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand, ByRef oResponse As IMTMSResponse) Implements IApplication.CommandConnection
-    Public Event CommandConnectionNoResponse(ByVal lConnectionID As Long, ByVal oCommand As IMTMSCommand) Implements IApplication.CommandConnectionNoResponse
+    Public Event CommandConnection(ByVal lConnectionID As Long, ByVal iApplicationID As Integer, ByRef oCommand As IMTMSCommand, ByRef oResponse As IMTMSResponse) Implements IApplication.CommandConnection
+    Public Event CommandConnectionNoResponse(ByVal lConnectionID As Long, ByVal iApplicationID As Integer, ByVal oCommand As IMTMSCommand) Implements IApplication.CommandConnectionNoResponse
     Public Event CommandRedirect(ByVal iInitiator As Integer, ByVal iTarget As Integer, ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand, ByRef oResponse As IMTMSResponse) Implements IApplication.CommandRedirect
 
     Private Shared ReadOnly sDefaultShortName As String = "AppBaxiLink"

@@ -31,7 +31,7 @@ Public Class BaxiTCP
 
 #Region " Events "
     Public Event CommandConnection(ByVal ConnectionID As Int64, ByVal Command As Int32, ByRef CmdData As IMTMSCommand, ByRef CmdResponse As IMTMSResponse) Implements IApplication.CommandConnection
-    Public Event CommandConnectionNoResponse(ByVal ConnectionID As Long, ByVal Command As Int32, ByVal CmdData() As Byte) Implements IApplication.CommandConnectionNoResponse
+    Public Event CommandConnectionNoResponse(ByVal ConnectionID As Long, ByVal Command As Int32, ByVal CmdData As IMTMSCommand) Implements IApplication.CommandConnectionNoResponse
     Public Event CommandRedirect(ByVal ApplicationID As Int32, ByVal AppIDSource As Int32, ByVal ConnectionID As Int64, ByRef CmdData As IMTMSCommand, ByRef CmdResponse As IMTMSResponse) Implements IApplication.CommandRedirect
 #End Region
 
@@ -300,7 +300,7 @@ Public Class BaxiTCP
         End Try
     End Sub
 
-    Public Function AddClient(ByRef oNodeSettings As System.Xml.XmlNode) As Boolean Implements ISettingsProvider.AddClient
+    Public Function AddClient(ByRef oNodeSettings As System.Xml.XmlNode) As Boolean Implements IApplication.AddClient
         Return False
     End Function
 

@@ -38,6 +38,22 @@ Public Class ManCommand
         MAXPACKET = &H13
         ' Any thing accepted to &H0A1 (161) must be updated below (ReadFrame method)
         UnknownCommand = &HA1
+        ' The reply that a terminal application gives ECRInterface, which takes Normal replies
+        DALRADEX_MAN_OK = &H0
+        ' Command numbers: 10 carries a ManCommand packet, 222 a payment, 251 opens and 15 readies
+        DALRADEX_MAN_C = 10
+        AdminReady = 15
+        DALRADEX_MAN_Cprotected = 222
+        Wait_OK_Response = 251
+        ' The operator GUI's commands: input, select list, deny cancel and text
+        DialogInput = 1001
+        DialogSelectList = 1002
+        DeandCancel = 1003
+        DALRADEX_MAN_PROMPTSETDATA = 1004
+    End Enum
+
+    Public Enum eStatus
+        _OK = 0
     End Enum
 
     Public CommandNumber As Integer

@@ -293,6 +293,8 @@ Implements IServer, IStatProvider, ISettingsProvider, ISettings
    Dim oBA As ByteArray
    ' Skip when nothing is buffered or another caller holds the client.
    If oTCP.ReceiveBufferLen = 0 OrElse Not oTCP.ReadyGet() Then Exit Sub
+   ' Command may have taken the bytes and freed the client between the two tests above.
+   If oTCP.ReceiveBufferLen = 0 Then oTCP.ReadySet() : Exit Sub
 
    oBA = New ByteArray
    oBA = ReceivePacket(oTCP)

@@ -13,7 +13,7 @@ Public Class EcrTests
                "<module class=""Velvero.DALRADEX.Application.ECRInterface""><setting setting=""ApplicationFolder"" value=""ecr/""/>" & sEcrSettings & "</module>" &
                "<module class=""Velvero.DALRADEX.Application.FileRequestReader""><setting setting=""EcrAppId"" value=""20900""/>" &
                "<setting setting=""InputPath"" value=""In/""/><setting setting=""OutputPath"" value=""Out/""/></module>" &
-               "<module class=""Velvero.Stubs.GuiClient"" assembly=""" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Stubs.dll") & """/>" & sMore
+               "<module class=""Velvero.Stubs.GuiClient"" assembly=""" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Stubs.exe") & """/>" & sMore
     End Function
 
     ''' <summary>Puts the message in the mailbox and waits for the answer file of the PosId.</summary>
@@ -38,23 +38,34 @@ Public Class EcrTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' GCFileConverter, as the cash register runs it, writes the request file's payment into the
+    ''' server's mailbox (In, Out); the answer file is returned once FileRequestReader writes it.
+    ''' </summary>
+    Public Shared Function Payment(ByVal oServer As ServerProcess, ByVal sPosId As String, ByVal sRequest As String) As String
+        Dim sConverter As String = Path.Combine(oServer.Folder, "GCFileConverter.exe")
+        If Not File.Exists(sConverter) Then File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GCFileConverter.exe"), sConverter)
+        File.WriteAllText(Path.Combine(oServer.Folder, "GCFileConverter.xml"), "<?xml version=""1.0"" encoding=""utf-8""?>" & vbLf & "<Settings>" & vbLf &
+            "<type setting=""InputPath""><value>" & Path.Combine(oServer.Folder, "In") & "</value></type>" & vbLf &
+            "<type setting=""OutputPath""><value>" & Path.Combine(oServer.Folder, "Out") & "</value></type>" & vbLf & "</Settings>" & vbLf)
+        Directory.CreateDirectory(Path.Combine(oServer.Folder, "In"))
+        File.WriteAllText(Path.Combine(oServer.Folder, "In", "POS" & sPosId & ".DAT"), sRequest)
+        Run.Program(sConverter, "/PosId:" & sPosId, oServer.Folder)
+
+        Dim sAnswer As String = Path.Combine(oServer.Folder, "Out", "EFT" & sPosId & ".DAT")
+        Dim oEnd As Date = Now.AddSeconds(60)
+        Do Until File.Exists(sAnswer) OrElse Now > oEnd
+            Threading.Thread.Sleep(50)
+        Loop
+        Threading.Thread.Sleep(200)
+        Return File.ReadAllText(sAnswer)
+    End Function
+
     <Fact>
     Public Sub PaymentWithoutTerminalAnswersItsErrorCode()
         Using oServer As New ServerProcess(Modules())
-            ' GCFileConverter, as the cash register runs it, writes the request into the mailbox.
-            Dim sConverter As String = Path.Combine(oServer.Folder, "GCFileConverter.exe")
-            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GCFileConverter.exe"), sConverter)
-            File.WriteAllText(Path.Combine(oServer.Folder, "GCFileConverter.xml"), "<?xml version=""1.0"" encoding=""utf-8""?>" & vbLf & "<Settings>" & vbLf &
-                "<type setting=""InputPath""><value>" & Path.Combine(oServer.Folder, "In") & "</value></type>" & vbLf &
-                "<type setting=""OutputPath""><value>" & Path.Combine(oServer.Folder, "Out") & "</value></type>" & vbLf & "</Settings>" & vbLf)
-            Directory.CreateDirectory(Path.Combine(oServer.Folder, "In"))
-            File.WriteAllText(Path.Combine(oServer.Folder, "In", "POS1234567.DAT"), "ReceiptId=12" & vbLf & "Amount=2500" & vbLf & "TransactionCode=0" & vbLf)
-            Run.Program(sConverter, "/PosId:1234567", oServer.Folder)
-
-            Dim sAnswer As String = Path.Combine(oServer.Folder, "Out", "EFT1234567.DAT")
-            Assert.True(Until(Function() File.Exists(sAnswer)))
-            Threading.Thread.Sleep(200)
-            Assert.Contains("ResponseStatus = 28" & Environment.NewLine & "ResponseText = Command failed" & Environment.NewLine, File.ReadAllText(sAnswer))
+            Assert.Contains("ResponseStatus = 28" & Environment.NewLine & "ResponseText = Command failed" & Environment.NewLine,
+                            Payment(oServer, "1234567", "ReceiptId=12" & vbLf & "Amount=2500" & vbLf & "TransactionCode=0" & vbLf))
             Assert.True(oServer.WaitFor("GUI Command 1 "))
             Assert.True(oServer.WaitFor("GUI Command 3 "))
         End Using

@@ -54,14 +54,15 @@ Public Class ServerProcess
     Private ReadOnly arrLines As New List(Of String)
 
     ''' <summary>sModules: the module elements of the settings file.</summary>
-    Public Sub New(ByVal sModules As String, Optional ByVal sRootAttributes As String = "")
+    Public Sub New(ByVal sModules As String, Optional ByVal sRootAttributes As String = "", Optional ByVal sPreload As String = Nothing)
         Dim sSettings As String = Path.Combine(Folder, "server.xml")
-        File.WriteAllText(sSettings, "<DALRADEXServer " & sRootAttributes & ">" & sModules & "</DALRADEXServer>")
+        File.WriteAllText(sSettings, "<DALRADEXServer log=""server.log"" " & sRootAttributes & ">" & sModules & "</DALRADEXServer>")
         Dim oInfo As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "VelveroDALRADEXServer.exe") & """ """ & sSettings & """")
         oInfo.WorkingDirectory = Folder
         oInfo.UseShellExecute = False
         oInfo.RedirectStandardInput = True
         oInfo.RedirectStandardOutput = True
+        If sPreload IsNot Nothing Then oInfo.EnvironmentVariables("LD_PRELOAD") = sPreload
         oProcess = Process.Start(oInfo)
         AddHandler oProcess.OutputDataReceived, Sub(oSender, e)
                                                     If e.Data IsNot Nothing Then SyncLock arrLines : arrLines.Add(e.Data) : End SyncLock
