@@ -15,8 +15,8 @@ Public Class ML30RS
 
     '/// EVENTS ///
     Public Event CommandRedirect(ByVal lGuiApplicationID As Integer, ByVal lApplicationID As Integer, ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand, ByRef oResponse As IMTMSResponse) Implements IApplication.CommandRedirect
-    Public Event CommandConnection(ByVal sAppName As String, ByVal lConnectionID As Long) Implements IApplication.CommandConnection
-    Public Event CommandConnectionNoResponse(ByVal sAppName As String, ByVal lConnectionID As Long) Implements IApplication.CommandConnectionNoResponse
+    Public Event CommandConnection(ByVal lConnectionID As Long, ByVal iApplicationID As Integer, ByRef oCommand As IMTMSCommand, ByRef oResponse As IMTMSResponse) Implements IApplication.CommandConnection
+    Public Event CommandConnectionNoResponse(ByVal lConnectionID As Long, ByVal iApplicationID As Integer, ByVal oCommand As IMTMSCommand) Implements IApplication.CommandConnectionNoResponse
 
     '/// Constants, Variables, Enum, Types  ///
     Private Const iDefaultApplicationID As Integer = 20896

@@ -7,6 +7,7 @@ Imports System.Net.Sockets
 '''   terminal-tcp &lt;host&gt; &lt;port&gt; [options]  the payment terminal on TCPSDI (BaxiTCP's frames)
 '''   terminal-serial &lt;device&gt; [options]      the payment terminal on a serial line (BaxiLink's frames)
 '''   bank &lt;port&gt;                             the bank host that Baxi's host connection reaches
+'   ml30 &lt;device&gt;                          the ML30 terminal that ML30RS reaches (see ML30Terminal)
 ''' Terminal options: decline (refuses every card), wait (answers no purchase until interrupted),
 ''' bank (asks the bank host through the cash register before it answers), id=&lt;8 characters&gt;.
 ''' </summary>
@@ -14,7 +15,7 @@ Module Program
 
     Function Main(ByVal args() As String) As Integer
         If args.Length < 2 Then
-            Console.Error.WriteLine("usage: Stubs.exe terminal-tcp <host> <port> [decline] [wait] [bank] [id=<terminal id>] | terminal-serial <device> [options] | bank <port>")
+            Console.Error.WriteLine("usage: Stubs.exe terminal-tcp <host> <port> [decline] [wait] [bank] [id=<terminal id>] | terminal-serial <device> [options] | bank <port> | ml30 <device> [nack] [silent] [request=<application>:<command>:<text>]")
             Return 1
         End If
         Select Case args(0)
@@ -24,6 +25,9 @@ Module Program
                 Start(AddressOf oTerminal.Run)
             Case "terminal-serial"
                 Dim oTerminal As New Terminal(New SerialLink(args(1)), args.Skip(2).ToArray(), Console.Out)
+                Start(AddressOf oTerminal.Run)
+            Case "ml30"
+                Dim oTerminal As New ML30Terminal(args(1), args.Skip(2).ToArray(), Console.Out)
                 Start(AddressOf oTerminal.Run)
             Case "bank"
                 Dim oBank As New BankHost(CInt(args(1)), Console.Out)

@@ -58,29 +58,22 @@ Public Class BaxiTests
 
     <Fact>
     Public Sub PaymentThroughBaxiLinkAsksTheBank()
-        Dim sPeer As String = Path.Combine(Path.GetTempPath(), "velvero-peer-" & Guid.NewGuid().ToString("N"))
-        Dim sStubs As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs"))
-        Using oLine As Process = Process.Start(New ProcessStartInfo("bash", Path.Combine(sStubs, "serial-line.sh") & " 100 " & sPeer) With {.UseShellExecute = False})
-            Assert.True(Until(Function() File.Exists(sPeer)))
+        Using oLine As New SerialLine(100)
             Dim oBank As New BankHost(iBankPort, oStandIns)
             Start(AddressOf oBank.Run)
-            Try
-                Using oServer As New ServerProcess(Modules("<module class=""Velvero.DALRADEX.Application.BaxiLink""><setting setting=""RsPort"" value=""100""/><setting setting=""Parity"" value=""0""/></module>"),
-                                                   "", Path.Combine(sStubs, "ptyshim.so"))
-                    Assert.True(oServer.WaitFor("AppBaxiLink Ped connected"))
-                    Dim oTerminal As New Terminal(New SerialLink(sPeer), {"bank"}, oStandIns)
-                    Start(AddressOf oTerminal.Run)
+            Using oServer As New ServerProcess(Modules("<module class=""Velvero.DALRADEX.Application.BaxiLink""><setting setting=""RsPort"" value=""100""/><setting setting=""Parity"" value=""0""/></module>"),
+                                               "", SerialLine.Shim)
+                Assert.True(oServer.WaitFor("AppBaxiLink Ped connected"))
+                Dim oTerminal As New Terminal(New SerialLink(oLine.Peer), {"bank"}, oStandIns)
+                Start(AddressOf oTerminal.Run)
 
-                    Dim sAnswer As String = EcrTests.Payment(oServer, "78", sPurchase)
-                    Dim sCode As String = StandIns().Split({"Bank AUTH 0 2500 12345678 -> "}, StringSplitOptions.None)(1).Substring(0, 6)
-                    Assert.Contains("Terminal gets I1120000000APPROVED " & sCode, StandIns())
-                    Assert.Contains("AuthCode = " & sCode & Environment.NewLine, sAnswer)
-                    Assert.Contains("CU=AUTH " & sCode & Environment.NewLine, sAnswer)
-                    Assert.Contains("ResponseStatus = 0" & Environment.NewLine, sAnswer)
-                End Using
-            Finally
-                oLine.Kill()
-            End Try
+                Dim sAnswer As String = EcrTests.Payment(oServer, "78", sPurchase)
+                Dim sCode As String = StandIns().Split({"Bank AUTH 0 2500 12345678 -> "}, StringSplitOptions.None)(1).Substring(0, 6)
+                Assert.Contains("Terminal gets I1120000000APPROVED " & sCode, StandIns())
+                Assert.Contains("AuthCode = " & sCode & Environment.NewLine, sAnswer)
+                Assert.Contains("CU=AUTH " & sCode & Environment.NewLine, sAnswer)
+                Assert.Contains("ResponseStatus = 0" & Environment.NewLine, sAnswer)
+            End Using
         End Using
     End Sub
 

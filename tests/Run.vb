@@ -93,3 +93,28 @@ Public Class ServerProcess
     End Sub
 
 End Class
+
+''' <summary>The serial line's stand-in: a pty pair, COM port iPort at one end and Peer at the other.</summary>
+Public Class SerialLine
+    Implements IDisposable
+
+    Public Shared ReadOnly Stubs As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs"))
+    ''' <summary>The LD_PRELOAD for a server whose serial port is on the line.</summary>
+    Public Shared ReadOnly Shim As String = Path.Combine(Stubs, "ptyshim.so")
+    Public ReadOnly Peer As String = Path.Combine(Path.GetTempPath(), "velvero-peer-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly oProcess As Process
+
+    Public Sub New(ByVal iPort As Integer)
+        oProcess = Process.Start(New ProcessStartInfo("bash", Path.Combine(Stubs, "serial-line.sh") & " " & CStr(iPort) & " " & Peer) With {.UseShellExecute = False})
+        Dim oEnd As Date = Now.AddSeconds(10)
+        Do Until File.Exists(Peer) OrElse Now > oEnd
+            Threading.Thread.Sleep(20)
+        Loop
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        oProcess.Kill()
+        oProcess.WaitForExit()
+    End Sub
+
+End Class
