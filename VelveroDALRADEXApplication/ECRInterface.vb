@@ -609,13 +609,12 @@ Public Class ECRInterface
                         Dim iMin As Integer = CType(sTmp, Integer)
                         Randomize()
                         ' Adds 1 to 5 minutes, since Int(5 * Rnd()) is 0 to 4. "22:30" becomes
-                        ' a time from 22:31 to 22:35. A minute total above 59, such as "22:58"
-                        ' plus 3, makes the DateTime constructor throw, and the Catch below is
-                        ' used.
+                        ' a time from 22:31 to 22:35. A minute total above 59 rolls into the next
+                        ' hour: "22:58" plus 3 gives 23:01.
                         iMin = iMin + CInt(Int((5 * Rnd()) + 1))
                         ' Only the time of day matters. RequestJobs compares it with now and
                         ' then moves it on one day at a time.
-                        oCmpDate = New DateTime(Now.Year, Now.Month, Now.Day, iHour, iMin, Now.Second)
+                        oCmpDate = New DateTime(Now.Year, Now.Month, Now.Day, iHour, 0, Now.Second).AddMinutes(iMin)
                     Catch
                         Log.AppError("SettingWrite", "Failed to parse Setting.CloseBatchTime " & sTmp)
                         ' The fallback is two minutes from now. The setting text is kept, so

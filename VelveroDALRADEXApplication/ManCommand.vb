@@ -45,6 +45,16 @@ Public Class ManCommand
         AdminReady = 15
         DALRADEX_MAN_Cprotected = 222
         Wait_OK_Response = 251
+        ' The Tunnel application's packets with its tunnel server and its terminals: a command
+        ' (Tunnel) and its reply (TunnelReply) each way, what it passes over (TunnelNoReply and the
+        ' link control), and the Normal packet it hands back to the cash register
+        CommandFromMobileTerminal = &HB
+        CommandToMobileTerminal = &HB
+        CommandResponseFromServer = &HC
+        CommandResponseFromTerminal = &HC
+        CommandToTerminal = &HD
+        CommandFromTerminal = &HA
+        CommandResponseToTerminal = &H0
         ' The operator GUI's commands: input, select list, deny cancel and text
         DialogInput = 1001
         DialogSelectList = 1002

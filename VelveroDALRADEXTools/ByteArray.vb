@@ -68,8 +68,10 @@ Public Class ByteArray
 #End Region
 
 #Region "Value"
+    ''' <summary>iLength bytes from iPos, fewer where the array ends first.</summary>
     Public Function ValueBytes(ByRef iPos As Integer, ByVal iLength As Integer, Optional ByVal bAdvance As Boolean = False) As Byte()
-        Dim arrBytes() As Byte = arrData.GetRange(iPos, iLength).ToArray()
+        Dim iStart As Integer = Math.Min(iPos, arrData.Count)
+        Dim arrBytes() As Byte = arrData.GetRange(iStart, Math.Max(0, Math.Min(iLength, arrData.Count - iStart))).ToArray()
         If bAdvance Then iPos += iLength
         Return arrBytes
     End Function

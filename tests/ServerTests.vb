@@ -27,8 +27,8 @@ Public Class ServerTests
             Assert.True(Client.Connect("127.0.0.1", iPort))
         End Sub
 
-        Public Function Ask(ByVal iApplicationType As Integer, ByVal iCommand As Integer, ByVal arrData() As Byte) As ManCommand
-            Dim oAsk As New ManCommand With {.PacketType = ManCommand.ePacketType.Tunnel, .ApplicationType = iApplicationType, .Command = iCommand, .Data = arrData}
+        Public Function Ask(ByVal iApplicationType As Integer, ByVal iCommand As Integer, ByVal arrData() As Byte, Optional ByVal iConnection As Integer = 0) As ManCommand
+            Dim oAsk As New ManCommand With {.PacketType = ManCommand.ePacketType.Tunnel, .ApplicationType = iApplicationType, .Command = iCommand, .Data = arrData, .Connection = iConnection}
             Assert.True(Client.Send(oAsk.PacketGet()))
             Dim oReply As New ManCommand, iLength As Integer
             Assert.True(Until(Function()
