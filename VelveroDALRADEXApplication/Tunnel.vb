@@ -723,7 +723,6 @@ Partial Public Class Tunnel
 
             oTCPClient.WorkerEnabled = True
             AddHandler oTCPClient.Message, AddressOf Me.oTCPEventSink_Message
-            AddHandler oTCPClient.Received, AddressOf Me.TCP_Received
             AddHandler oTCPClient.Closed, AddressOf Me.TCP_Closed
 
             oTCPClient.DebugMode = Setting.DebugMode
@@ -767,6 +766,9 @@ Partial Public Class Tunnel
                     ' Add channel
                     oStats.TunnelRegistered += 1
 
+                    ' Received is handled only from here on, so that the registration reply is
+                    ' read above and not taken by TCP_Received.
+                    AddHandler oTCPClient.Received, AddressOf Me.TCP_Received
                     Return oTCPClient
                 End If
 

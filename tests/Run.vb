@@ -112,8 +112,9 @@ Public Class SerialLine
         Loop
     End Sub
 
+    ''' <summary>Stops socat with SIGTERM, so that it removes its links.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        oProcess.Kill()
+        Process.Start("kill", CStr(oProcess.Id)).WaitForExit()
         oProcess.WaitForExit()
     End Sub
 
