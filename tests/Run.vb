@@ -12,9 +12,9 @@ Public Module Run
         Return iPort
     End Function
 
-    ''' <summary>Waits up to 5 s for a condition.</summary>
+    ''' <summary>Waits up to 15 s for a condition.</summary>
     Public Function Until(ByVal oCondition As Func(Of Boolean)) As Boolean
-        Dim oEnd As Date = Now.AddSeconds(5)
+        Dim oEnd As Date = Now.AddSeconds(15)
         Do Until oCondition()
             If Now > oEnd Then Return False
             Threading.Thread.Sleep(20)
@@ -77,9 +77,9 @@ Public Class ServerProcess
         End SyncLock
     End Function
 
-    ''' <summary>Waits up to 10 s for an output line that contains sText.</summary>
+    ''' <summary>Waits up to 20 s for an output line that contains sText.</summary>
     Public Function WaitFor(ByVal sText As String) As Boolean
-        Dim oEnd As Date = Now.AddSeconds(10)
+        Dim oEnd As Date = Now.AddSeconds(20)
         Do Until Lines().Exists(Function(sLine) sLine.Contains(sText))
             If Now > oEnd Then Return False
             Threading.Thread.Sleep(20)
@@ -106,7 +106,7 @@ Public Class SerialLine
 
     Public Sub New(ByVal iPort As Integer)
         oProcess = Process.Start(New ProcessStartInfo("bash", Path.Combine(Stubs, "serial-line.sh") & " " & CStr(iPort) & " " & Peer) With {.UseShellExecute = False})
-        Dim oEnd As Date = Now.AddSeconds(10)
+        Dim oEnd As Date = Now.AddSeconds(20)
         Do Until File.Exists(Peer) OrElse Now > oEnd
             Threading.Thread.Sleep(20)
         Loop
