@@ -2587,9 +2587,9 @@ Public Class ECRInterface
             ' Framing is set before PacketSet, matching what MakeCommand uses for requests.
             oMan.ACUFrame = Setting.ACUFrame
             oMan.PacketSet(sData)
-            ' Only NormalNew and Normal replies are accepted. Any other type makes
+            ' Only NormalNew, Normal and NormalReplyBig replies are accepted. Any other type makes
             ' SendReceiveCommand return False.
-            If (oMan.PacketType = ManCommand.ePacketType.NormalNew) Or (oMan.PacketType = ManCommand.ePacketType.Normal) Then
+            If (oMan.PacketType = ManCommand.ePacketType.NormalNew) Or (oMan.PacketType = ManCommand.ePacketType.Normal) Or (oMan.PacketType = ManCommand.ePacketType.NormalReplyBig) Then
                 Return oMan
             Else
                 Log.Write("Packet type not supported")

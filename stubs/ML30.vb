@@ -10,8 +10,8 @@ Imports Velvero.DALRADEXTools
 ''' after 01, then the data: a tunnel packet (F1 F1 F1, type, length, command number, application
 ''' type, connection or status, command, data length, data) between 02 and 03, each 10 or 03 in it
 ''' after a 10, ended by the XOR of all of it. It ACKs each data frame and answers a tunnel command
-''' with a tunnel reply of the same command number: status 0 and, for a payment (BER-TLV in a
-''' ManCommand packet), the approval tag and the amount it was given. Options: nack (refuses each
+''' with a tunnel reply of the same command number: status 0 and, for a payment (BER-TLV with the
+''' amount tag), the approval tag and the amount it was given. Options: nack (refuses each
 ''' data frame), silent (ACKs but never answers), request=&lt;application&gt;:&lt;command&gt;:&lt;text&gt;
 ''' (a request of its own, once at the start).
 ''' </summary>
@@ -155,11 +155,10 @@ Public Class ML30Terminal
         oReply.Start()
     End Sub
 
-    ''' <summary>For a payment (a ManCommand packet with BER-TLV), the approval tag and its amount; else the data.</summary>
+    ''' <summary>For a payment (BER-TLV with the amount tag), the approval tag and its amount; else the data.</summary>
     Private Shared Function Answer(ByVal arrData() As Byte) As Byte()
-        If arrData.Length < 24 OrElse arrData(3) <> 8 Then Return arrData
         Dim oRequest As New BER_TLV, oAnswer As New BER_TLV, arrAnswer() As Byte = Nothing
-        oRequest.MessagePut(New ByteArray(arrData).ValueBytes(24, arrData.Length - 24))
+        If Not oRequest.MessagePut(arrData) OrElse oRequest.ReadTAG_Bytes("81") Is Nothing Then Return arrData
         oAnswer.WriteTAG("9F9907", GeneralConvert.Int2Bytes(0))
         oAnswer.WriteTAG("81", oRequest.ReadTAG_Bytes("81"))
         oAnswer.MessageGet(arrAnswer)

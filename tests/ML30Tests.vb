@@ -61,7 +61,7 @@ Public Class ML30Tests
     End Sub
 
     <Fact>
-    Public Sub PaymentFromECRInterfaceReachesTheTerminal()
+    Public Sub PaymentFromECRInterfaceIsApproved()
         Using oLine As New SerialLine(101), oServer As New ServerProcess(
             "<module class=""Velvero.DALRADEX.Application.ECRInterface""><setting setting=""ApplicationFolder"" value=""ecr/""/><setting setting=""TerminalAppId"" value=""20896""/></module>" &
             "<module class=""Velvero.DALRADEX.Application.FileRequestReader""><setting setting=""EcrAppId"" value=""20900""/><setting setting=""InputPath"" value=""In/""/><setting setting=""OutputPath"" value=""Out/""/></module>" &
@@ -76,7 +76,8 @@ Public Class ML30Tests
             Dim sAnswer As String = EcrTests.Payment(oServer, "81", "ReceiptId=5" & vbLf & "Amount=2500" & vbLf & "TransactionCode=0" & vbLf)
             Assert.Contains("ML30 gets ", StandIn())
             Assert.Contains("81" & "04000009C4", StandIn())
-            Assert.Contains("ResponseStatus = ", sAnswer)
+            Assert.Contains("Amount = 2500" & Environment.NewLine, sAnswer)
+            Assert.Contains("ResponseStatus = 0" & Environment.NewLine, sAnswer)
         End Using
     End Sub
 
