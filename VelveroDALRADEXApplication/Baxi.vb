@@ -515,13 +515,17 @@ Public Class Baxi
                                     'Wait for LocalMode TLV
                                     If Not WaitLocalmode() Then Return DALRADEXResponse.Status_FAILED
                                     'Accept command
-                                    Return ReturnManCommandOK(Nothing)
+                                    Dim arrData() As Byte
+                                    oTagsToECR.MessageGet(arrData)
+                                    Return ReturnManCommandOK(arrData)
                                 Case 9 'Send offline transactions
                                     If Not SendAdminCMSG(eAdminCMSG.SendOffline) Then Return DALRADEXResponse.Status_FAILED
                                     'Wait for LocalMode TLV
                                     If Not WaitLocalmode() Then Return DALRADEXResponse.Status_FAILED
                                     'Accept command
-                                    Return ReturnManCommandOK(Nothing)
+                                    Dim arrData() As Byte
+                                    oTagsToECR.MessageGet(arrData)
+                                    Return ReturnManCommandOK(arrData)
                                 ' Reprints the latest financial receipt. It fails if neither
                                 ' receipt tag was collected, and otherwise returns the whole
                                 ' outgoing TLV set.
@@ -1213,9 +1217,9 @@ Public Class Baxi
             ' unset.
             Select Case sData(iPos)
                 Case &H30 ' '0' -> Signature
-                    oTagsToECR.WriteTAG(eTag2Tag(eTag.IdMethod), {&H41}) 'Signature required on receipt
+                    oTagsToECR.WriteTAG(eTag2Tag(eTag.IdMethod), {&H40}) 'Signature required on receipt
                 Case &H31 ' '1' -> PIN
-                    oTagsToECR.WriteTAG(eTag2Tag(eTag.IdMethod), {&H40}) 'Personal identification number, enciphered
+                    oTagsToECR.WriteTAG(eTag2Tag(eTag.IdMethod), {&H41}) 'Personal identification number, enciphered
                 Case &H32 ' '2' -> None
                     oTagsToECR.WriteTAG(eTag2Tag(eTag.IdMethod), {&H2F}) 'No identification at POS
             End Select

@@ -1373,7 +1373,7 @@ Public Class ECRInterface
                 Case XmlMessage.eCommand.GET_POS_STATUS
                     'Get pos terminal status. Interface is always OK. Only time out will be feed back from POS EFT
                     oXmlRsp.SetAttributeValue("EftData", "Timeout", CType(Setting.WaitResultTimeout / 1000, String))
-                    oEftCmd.AddResponseStatus("0", "OK")
+                    oXmlRsp.AddResponseStatus("0", "OK")
 
                 Case Else
                     'Make fault response
@@ -1437,7 +1437,7 @@ Public Class ECRInterface
                 Case XmlMessage.eCommand.GET_POS_STATUS
                     'Get pos terminal status. Interface is always OK. Only time out will be feed back from POS EFT
                     oXmlRsp.SetAttributeValue("EftData", "Timeout", CType(Setting.WaitResultTimeout / 1000, String))
-                    oEftCmd.AddResponseStatus("0", "OK")
+                    oXmlRsp.AddResponseStatus("0", "OK")
 
                 Case Else
                     'Make fault response

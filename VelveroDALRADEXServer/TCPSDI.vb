@@ -313,7 +313,7 @@ Implements IServer, IStatProvider, ISettingsProvider, ISettings
    If Setting.GetLinkControl AndAlso GeneralConvert.Bytes2String(oBA.Array) = Setting.LinkControlData Then
     Dim oCmd As DALRADEXCommand, oRes As IMTMSResponse
     oCmd = New DALRADEXCommand(Setting.LinkControlApplicationCMD)
-    RaiseEvent CommandApplication(Setting.CommandApplicationID, oTCP.ConnectionID, oCmd, oRes)
+    RaiseEvent CommandApplication(Setting.LinkControlApplicationID, oTCP.ConnectionID, oCmd, oRes)
     If Setting.UseLinkControlReplyData Then
      oTCP.Send(GeneralConvert.Hex2Bytes(Setting.LinkControlReplyData))
     Else

@@ -6,7 +6,7 @@ Imports System.Threading
 ''' <summary>
 ''' A payment terminal as the cash register's Baxi application sees it. It answers the cash
 ''' register's messages: the device attributes (`) with its status (b), a transfer (Q) with a
-''' transaction, an admin message (S) with its receipt and result, an interrupt (S…12) by dropping
+''' transaction, an admin message (S) with its receipt and result, an interrupt (S…12) by refusing
 ''' the transaction that waits. A transaction shows a text (A), can ask the bank through the cash
 ''' register (I10, answered by I11), prints a customer and a control receipt (B) with the type and
 ''' amount it was given, and ends with its result (D), approved or, with "decline", refused.
@@ -21,6 +21,7 @@ Public Class Terminal
     Private ReadOnly oCommands As New BlockingCollection(Of String)
     Private ReadOnly oBankAnswers As New BlockingCollection(Of String)
     Private iStan As Integer
+    Private bWaiting As Boolean
 
     Public Sub New(ByVal oLink As Link, ByVal arrOptions() As String, ByVal oOut As TextWriter)
         Me.oLink = oLink
@@ -67,6 +68,7 @@ Public Class Terminal
                     Dim lAmount As Long = CLng(sMessage.Substring(27, 11))
                     If bWait Then
                         Write("waits")
+                        bWaiting = True
                     Else
                         Background(Sub() Transaction(sType, lAmount))
                     End If
@@ -75,6 +77,7 @@ Public Class Terminal
                     Dim sCode As String = sMessage.Substring(25, 2)
                     If sCode = "12" Then
                         Write("interrupted")
+                        If bWaiting Then bWaiting = False : Background(Sub() Ask("D!"))
                     Else
                         Background(Sub() Admin(sCode))
                     End If

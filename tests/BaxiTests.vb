@@ -12,10 +12,10 @@ Public Class BaxiTests
     Private Const sBaxiTCP As String = "<module class=""Velvero.DALRADEX.Application.BaxiTCP""><setting setting=""ApplicationFolder"" value=""baxitcp/""/></module>"
     Private Const sPurchase As String = "ReceiptId=5" & vbLf & "Amount=2500" & vbLf & "TransactionCode=0" & vbLf
 
-    Private Function Modules(ByVal sLink As String, Optional ByVal sBaxiSettings As String = "") As String
+    Private Function Modules(ByVal sLink As String, Optional ByVal sBaxiSettings As String = "", Optional ByVal sEcrSettings As String = "") As String
         Return "<module class=""Velvero.DALRADEX.Server.TCPSDI""><setting setting=""ServerIP"" value=""127.0.0.1""/><setting setting=""ServerPort"" value=""" & iSDIPort & """/></module>" &
                "<module class=""Velvero.DALRADEX.Server.TCPTunnel""><setting setting=""ServerIP"" value=""127.0.0.1""/><setting setting=""ServerPort"" value=""" & iTunnelPort & """/></module>" &
-               "<module class=""Velvero.DALRADEX.Application.ECRInterface""><setting setting=""ApplicationFolder"" value=""ecr/""/><setting setting=""TerminalAppId"" value=""20895""/></module>" &
+               "<module class=""Velvero.DALRADEX.Application.ECRInterface""><setting setting=""ApplicationFolder"" value=""ecr/""/><setting setting=""TerminalAppId"" value=""20895""/>" & sEcrSettings & "</module>" &
                "<module class=""Velvero.DALRADEX.Application.FileRequestReader""><setting setting=""EcrAppId"" value=""20900""/>" &
                "<setting setting=""InputPath"" value=""In/""/><setting setting=""OutputPath"" value=""Out/""/></module>" &
                "<module class=""Velvero.Stubs.GuiClient"" assembly=""" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Stubs.exe") & """/>" &
@@ -52,6 +52,7 @@ Public Class BaxiTests
             Assert.Contains("CU=CUSTOMER" & Environment.NewLine & "CU=PURCHASE 25.00" & Environment.NewLine & "CU=CARD ****0010" & Environment.NewLine, sAnswer)
             Assert.Contains("CO=MERCHANT" & Environment.NewLine & "CO=PURCHASE 25.00" & Environment.NewLine, sAnswer)
             Assert.Contains("CU=APPROVED" & Environment.NewLine, sAnswer)
+            Assert.Contains("CVM = PIN verified" & Environment.NewLine, sAnswer)
             Assert.Contains("ResponseStatus = 0" & Environment.NewLine, sAnswer)
         End Using
     End Sub
@@ -87,19 +88,34 @@ Public Class BaxiTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub InterruptEndsAWaitingPayment()
-        Using oServer As New ServerProcess(Modules(sBaxiTCP))
+    ''' <summary>The link control's timeout (Baxi's 6002) and the operator's cancel (ECRInterface's 5006, with its extensions).</summary>
+    <Theory>
+    <InlineData(20895, 6002)>
+    <InlineData(20900, 5006)>
+    Public Sub InterruptEndsAWaitingPayment(ByVal iApplication As Integer, ByVal iCommand As Integer)
+        Using oServer As New ServerProcess(Modules(sBaxiTCP, sEcrSettings:="<setting setting=""UseExtensions"" value=""True""/>"))
             Terminal("wait")
             Dim sAnswer As String = Nothing
             Start(Sub() sAnswer = EcrTests.Payment(oServer, "80", sPurchase))
             Assert.True(Until(Function() StandIns().Contains("Terminal waits")))
 
-            Assert.Equal(0, New ServerTests.TunnelPeer(iTunnelPort).Ask(20895, 6002, Nothing).Status)
+            Dim oInterrupted As Date = Now
+            Assert.Equal(0, New ServerTests.TunnelPeer(iTunnelPort).Ask(iApplication, iCommand, Nothing).Status)
 
             Assert.True(Until(Function() StandIns().Contains("Terminal interrupted")))
             Assert.True(Until(Function() sAnswer IsNot Nothing))
-            Assert.Contains("ResponseStatus = 28" & Environment.NewLine, sAnswer)
+            Assert.True(Now < oInterrupted.AddSeconds(10))
+            Assert.DoesNotContain("ResponseStatus = 0" & Environment.NewLine, sAnswer)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EndOfDayThroughBaxi()
+        Using oServer As New ServerProcess(Modules(sBaxiTCP))
+            Terminal()
+            Assert.True(oServer.WaitFor("AppBaxiTCP Adding New terminal"))
+            Threading.Thread.Sleep(500)
+            Assert.Equal(0, New ServerTests.TunnelPeer(iTunnelPort).Ask(20900, 101, Nothing).Status)
         End Using
     End Sub
 

@@ -30,7 +30,9 @@ Public Class EcrTests
     <Fact>
     Public Sub MailboxRequestsGetECRInterfacesAnswers()
         Using oServer As New ServerProcess(Modules())
-            Assert.Contains("Timeout = 10" & Environment.NewLine, Mailbox(oServer, "<xLiteRq Cmd=""GET_POS_STATUS""><PosData PosId=""77""/></xLiteRq>", "77"))
+            Dim sStatus As String = Mailbox(oServer, "<xLiteRq Cmd=""GET_POS_STATUS""><PosData PosId=""77""/></xLiteRq>", "77")
+            Assert.Contains("Timeout = 10" & Environment.NewLine, sStatus)
+            Assert.Contains("ResponseStatus = 0" & Environment.NewLine, sStatus)
 
             Dim sAnswer As String = Mailbox(oServer, "<xLiteRq Cmd=""PRINT_TEXT""><PosData PosId=""78""/></xLiteRq>", "78")
             Assert.Contains("ResponseStatus = 0" & Environment.NewLine, sAnswer)
