@@ -302,13 +302,15 @@ Public Class TCPTunnel
             Log.Write("ConnectionOpen " & oTCP.RemoteIP & ":" & CStr(oTCP.RemotePort) & ":" & CStr(oTCP.RemotePort), oTCP.ConnectionID)
 
 
-            Dim oTunnel As New Tunnel(oTCP)
+            Dim oTunnel As New Tunnel(Nothing)
             oTunnel.Log = LogTunnel
 
             ' Each tunnel is wired here with AddHandler. The Handles clauses on the sink methods
             ' bind only to the oTunnelEventSink field.
             AddHandler oTunnel.CommandApplication, AddressOf oTunnelEventSink_CommandApplication
             AddHandler oTunnel.CommandConnection, AddressOf oTunnelEventSink_CommandConnection
+            ' The client is given once the events are wired, so that its first packet finds them.
+            oTunnel.Client = oTCP
 
             ' The tunnel is added last, so IsConnection and Command see it only after
             ' ConnectionOpen has been raised and its events are wired.

@@ -315,9 +315,10 @@ Public Class TCPClient
         Return oReady.WaitOne(iTimeOut)
     End Function
 
-    ''' <summary>Gives the connection back; harmless when it was not taken.</summary>
+    ''' <summary>Gives the connection back, and raises Received for bytes that came while it was taken; harmless when it was not taken.</summary>
     Public Sub ReadySet()
         oReady.Set()
+        If ReceiveBufferLen > 0 Then oDataArrived.Set()
     End Sub
 #End Region
 
