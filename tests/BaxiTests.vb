@@ -110,12 +110,14 @@ Public Class BaxiTests
     End Sub
 
     <Fact>
-    Public Sub EndOfDayThroughBaxi()
+    Public Sub EndOfDayAndOfflineSendingThroughBaxi()
         Using oServer As New ServerProcess(Modules(sBaxiTCP))
             Terminal()
             Assert.True(oServer.WaitFor("AppBaxiTCP Adding New terminal"))
             Threading.Thread.Sleep(500)
-            Assert.Equal(0, New ServerTests.TunnelPeer(iTunnelPort).Ask(20900, 101, Nothing).Status)
+            Dim oPeer As New ServerTests.TunnelPeer(iTunnelPort)
+            Assert.Equal(0, oPeer.Ask(20900, 101, Nothing).Status)
+            Assert.Equal(0, oPeer.Ask(20900, 102, Nothing).Status)
         End Using
     End Sub
 
