@@ -22,9 +22,7 @@ Public Class BankHost
     Public Sub Run()
         Do
             Dim oClient As TcpClient = oListener.AcceptTcpClient()
-            Dim oThread As New Threading.Thread(Sub() Serve(oClient.GetStream()))
-            oThread.IsBackground = True
-            oThread.Start()
+            Start(Sub() Serve(oClient.GetStream()))
         Loop
     End Sub
 

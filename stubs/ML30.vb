@@ -109,9 +109,7 @@ Public Class ML30Terminal
 
     Public Sub Run()
         If sRequest IsNot Nothing Then
-            Dim oThread As New Thread(AddressOf OwnRequest)
-            oThread.IsBackground = True
-            oThread.Start()
+            Start(AddressOf OwnRequest)
         End If
         Do
             If oReader.ReadByte() <> 1 Then Continue Do
@@ -147,12 +145,10 @@ Public Class ML30Terminal
         End If
         Write("gets " & CStr(iNumber) & " " & CStr(iCommand) & " " & GeneralConvert.Bytes2Hex(arrData))
         If bSilent Then Return
-        Dim oReply As New Thread(Sub()
-                                     Thread.Sleep(300)
-                                     Send(NextID(), &H24, Wrap(Tunnel(&HC, iNumber, iApplication, 0, iCommand, Answer(arrData))))
-                                 End Sub)
-        oReply.IsBackground = True
-        oReply.Start()
+        Start(Sub()
+                  Thread.Sleep(300)
+                  Send(NextID(), &H24, Wrap(Tunnel(&HC, iNumber, iApplication, 0, iCommand, Answer(arrData))))
+              End Sub)
     End Sub
 
     ''' <summary>For a payment (BER-TLV with the amount tag), the approval tag and its amount; else the data.</summary>

@@ -11,7 +11,7 @@ Imports System.Net.Sockets
 ''' Terminal options: decline (refuses every card), wait (answers no purchase until interrupted),
 ''' bank (asks the bank host through the cash register before it answers), id=&lt;8 characters&gt;.
 ''' </summary>
-Module Program
+Public Module Program
 
     Function Main(ByVal args() As String) As Integer
         If args.Length < 2 Then
@@ -40,7 +40,8 @@ Module Program
         Return 0
     End Function
 
-    Private Sub Start(ByVal oWork As Threading.ThreadStart)
+    ''' <summary>Runs the work on a background thread, which ends with the program.</summary>
+    Public Sub Start(ByVal oWork As Threading.ThreadStart)
         Dim oThread As New Threading.Thread(oWork)
         oThread.IsBackground = True
         oThread.Start()

@@ -70,16 +70,16 @@ Public Class Terminal
                         Write("waits")
                         bWaiting = True
                     Else
-                        Background(Sub() Transaction(sType, lAmount))
+                        Start(Sub() Transaction(sType, lAmount))
                     End If
                 Case "S"c
                     oLink.Answer("[00]")
                     Dim sCode As String = sMessage.Substring(25, 2)
                     If sCode = "12" Then
                         Write("interrupted")
-                        If bWaiting Then bWaiting = False : Background(Sub() Ask("D!"))
+                        If bWaiting Then bWaiting = False : Start(Sub() Ask("D!"))
                     Else
-                        Background(Sub() Admin(sCode))
+                        Start(Sub() Admin(sCode))
                     End If
                 Case "I"c
                     oLink.Answer("[00]")
@@ -88,12 +88,6 @@ Public Class Terminal
                     oLink.Answer("[00]")
             End Select
         Loop
-    End Sub
-
-    Private Shared Sub Background(ByVal oWork As ThreadStart)
-        Dim oThread As New Thread(oWork)
-        oThread.IsBackground = True
-        oThread.Start()
     End Sub
 
     Private Shared Function TypeName(ByVal sType As String) As String
@@ -158,9 +152,7 @@ Public MustInherit Class Link
 
     Public Sub Start(ByVal oArrived As Action(Of String))
         Me.oArrived = oArrived
-        Dim oThread As New Thread(AddressOf ThreadReceive)
-        oThread.IsBackground = True
-        oThread.Start()
+        Program.Start(AddressOf ThreadReceive)
     End Sub
 
     Protected MustOverride Sub ThreadReceive()

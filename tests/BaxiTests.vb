@@ -29,12 +29,6 @@ Public Class BaxiTests
         End SyncLock
     End Function
 
-    Private Sub Start(ByVal oWork As Threading.ThreadStart)
-        Dim oThread As New Threading.Thread(oWork)
-        oThread.IsBackground = True
-        oThread.Start()
-    End Sub
-
     ''' <summary>A terminal on TCPSDI, once BaxiTCP has identified it.</summary>
     Private Sub Terminal(ByVal ParamArray arrOptions() As String)
         Dim oTerminal As New Terminal(New TcpLink(New Net.Sockets.TcpClient("127.0.0.1", iSDIPort).GetStream()), arrOptions, oStandIns)

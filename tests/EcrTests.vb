@@ -55,10 +55,7 @@ Public Class EcrTests
         Run.Program(sConverter, "/PosId:" & sPosId, oServer.Folder)
 
         Dim sAnswer As String = Path.Combine(oServer.Folder, "Out", "EFT" & sPosId & ".DAT")
-        Dim oEnd As Date = Now.AddSeconds(60)
-        Do Until File.Exists(sAnswer) OrElse Now > oEnd
-            Threading.Thread.Sleep(50)
-        Loop
+        Assert.True(Until(Function() File.Exists(sAnswer), 60))
         Threading.Thread.Sleep(200)
         Return File.ReadAllText(sAnswer)
     End Function

@@ -25,9 +25,7 @@ Public Class ML30Tests
             "<module class=""Velvero.DALRADEX.Application.ML30RS""><setting setting=""RsPort"" value=""101""/><setting setting=""ApplicationFolder"" value=""ml30/""/>" & sSettings & "</module>",
             "", SerialLine.Shim)
         Dim oTerminal As New ML30Terminal(oLine.Peer, arrOptions, oStandIn)
-        Dim oThread As New Threading.Thread(AddressOf oTerminal.Run)
-        oThread.IsBackground = True
-        oThread.Start()
+        Start(AddressOf oTerminal.Run)
         Return oServer
     End Function
 
@@ -69,9 +67,7 @@ Public Class ML30Tests
             "<module class=""Velvero.DALRADEX.Application.ML30RS""><setting setting=""RsPort"" value=""101""/><setting setting=""ApplicationFolder"" value=""ml30/""/></module>",
             "", SerialLine.Shim)
             Dim oTerminal As New ML30Terminal(oLine.Peer, {}, oStandIn)
-            Dim oThread As New Threading.Thread(AddressOf oTerminal.Run)
-            oThread.IsBackground = True
-            oThread.Start()
+            Start(AddressOf oTerminal.Run)
 
             Dim sAnswer As String = EcrTests.Payment(oServer, "81", "ReceiptId=5" & vbLf & "Amount=2500" & vbLf & "TransactionCode=0" & vbLf)
             Assert.Contains("ML30 gets ", StandIn())

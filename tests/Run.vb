@@ -12,9 +12,9 @@ Public Module Run
         Return iPort
     End Function
 
-    ''' <summary>Waits up to 15 s for a condition.</summary>
-    Public Function Until(ByVal oCondition As Func(Of Boolean)) As Boolean
-        Dim oEnd As Date = Now.AddSeconds(15)
+    ''' <summary>Waits up to iSeconds (15 s) for a condition.</summary>
+    Public Function Until(ByVal oCondition As Func(Of Boolean), Optional ByVal iSeconds As Integer = 15) As Boolean
+        Dim oEnd As Date = Now.AddSeconds(iSeconds)
         Do Until oCondition()
             If Now > oEnd Then Return False
             Threading.Thread.Sleep(20)

@@ -53,9 +53,7 @@ Public Class TunnelTests
             oData.Append(1234) : oData.Append(iTunnelRef)
             Send(New ManCommand With {.PacketType = ManCommand.ePacketType.Tunnel, .ApplicationType = 20797, .Command = 370004, .Data = oData.ArrayGet()})
             Assert.Equal(0, ReadPacket(oStream, oBuffer).Status)
-            Dim oThread As New Threading.Thread(AddressOf Serve)
-            oThread.IsBackground = True
-            oThread.Start()
+            Stubs.Program.Start(AddressOf Serve)
         End Sub
 
         Private Sub Send(ByVal oPacket As ManCommand)
