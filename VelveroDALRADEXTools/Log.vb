@@ -386,7 +386,7 @@ Public Class LogWriter
             oStats.Write += 1
             RaiseEvent Message(sMessage, MessageType.Write)
             If Log Is Nothing Then Return True
-            ILog_Write = Log.Write(sMessage, sShortName)
+            ILog_Write = Log.Write(sMessage, sSource)
         Catch
             oStats.InternalError += 1
             ILog_Write = False
@@ -399,7 +399,7 @@ Public Class LogWriter
             oStats.Write += 1
             RaiseEvent Message(sMessage, MessageType.Write)
             If Log Is Nothing Then Return True
-            ILog_Write = Log.Write(sMessage, sShortName, lConnectionID)
+            ILog_Write = Log.Write(sMessage, sSource, lConnectionID)
         Catch
             oStats.InternalError += 1
         End Try
@@ -420,13 +420,23 @@ Public Class LogWriter
         End Select
     End Function
 
+    ' count an event under its own type
+    Private Sub CountEvent(ByVal eType As EventLogEntryType)
+        Select Case EventLog2MessageType(eType)
+            Case MessageType.Error : oStats.Error += 1
+            Case MessageType.Info : oStats.Info += 1
+            Case MessageType.Warning : oStats.Warning += 1
+            Case Else : oStats.Write += 1
+        End Select
+    End Sub
+
     ' ILog.WriteEvent
     Private Function WriteEvent(ByVal eType As System.Diagnostics.EventLogEntryType, ByVal sMessage As String) As Boolean Implements Velvero.DALRADEXInterface.ILog.WriteEvent
         Try
-            oStats.Error += 1
+            CountEvent(eType)
             RaiseEvent Message(sMessage, EventLog2MessageType(eType))
             If Log Is Nothing Then Exit Function
-            Log.WriteEvent(eType, sMessage)
+            WriteEvent = Log.WriteEvent(eType, sMessage)
         Catch
             oStats.InternalError += 1
         End Try
@@ -435,10 +445,10 @@ Public Class LogWriter
     ' ILog.WriteEvent
     Private Function WriteEvent(ByVal eType As System.Diagnostics.EventLogEntryType, ByVal sMessage As String, ByVal sSource As String) As Boolean Implements Velvero.DALRADEXInterface.ILog.WriteEvent
         Try
-            oStats.Error += 1
+            CountEvent(eType)
             RaiseEvent Message(sMessage, EventLog2MessageType(eType))
             If Log Is Nothing Then Exit Function
-            Log.WriteEvent(eType, sMessage, sSource)
+            WriteEvent = Log.WriteEvent(eType, sMessage, sSource)
         Catch
             oStats.InternalError += 1
         End Try
@@ -447,10 +457,10 @@ Public Class LogWriter
     ' ILog.WriteEvent
     Private Function WriteEvent(ByVal eType As System.Diagnostics.EventLogEntryType, ByVal sMessage As String, ByVal sSource As String, ByVal lConnectionID As Long) As Boolean Implements Velvero.DALRADEXInterface.ILog.WriteEvent
         Try
-            oStats.Error += 1
+            CountEvent(eType)
             RaiseEvent Message(sMessage, EventLog2MessageType(eType))
             If Log Is Nothing Then Exit Function
-            Log.WriteEvent(eType, sMessage, sSource, lConnectionID)
+            WriteEvent = Log.WriteEvent(eType, sMessage, sSource, lConnectionID)
         Catch
             oStats.InternalError += 1
         End Try

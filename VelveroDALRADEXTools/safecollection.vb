@@ -96,9 +96,10 @@ Public Class SafeCollection
             If (oCheck Is Nothing) Then
                 Return False
             End If
-            ' With Object operands, = compares by value, so a boxed 5 matches another boxed 5; Is
-            ' would compare the boxes. Only the first match is removed.
-            If (oCheck.Object = oRemove) Then
+            ' Equals compares by value, so a boxed 5 matches another boxed 5; Is would compare the
+            ' boxes. Strings, objects and Nothing never match a number. Only the first match is
+            ' removed.
+            If (Object.Equals(oCheck.Object, oRemove)) Then
                 oFirst = oCheck.Next
                 If (oFirst Is Nothing) Then
                     oLast = Nothing
@@ -110,7 +111,7 @@ Public Class SafeCollection
                 ' Removing the tail moves oLast back to its predecessor. For A,B,C, removing C
                 ' leaves oCheck on B, B.Next becomes Nothing, oLast becomes B and iCount goes from
                 ' 3 to 2.
-                If (oCheck.Next.Object = oRemove) Then
+                If (Object.Equals(oCheck.Next.Object, oRemove)) Then
                     oCheck.Next = oCheck.Next.Next
                     If (oCheck.Next Is Nothing) Then
                         oLast = oCheck

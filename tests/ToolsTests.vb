@@ -87,8 +87,9 @@ Public Class ToolsTests
         oLog.Write("hello", 5)
         oLog.Warning("careful")
         oLog.Debug("hidden")
+        Assert.True(CType(oLog, ILog).WriteEvent(EventLogEntryType.Information, "noted", "Caller", 3))
 
-        Assert.Equal({"Write|hello|Tests|5", "Warning|careful|Tests|0"}, oTarget.Lines)
+        Assert.Equal({"Write|hello|Tests|5", "Warning|careful|Tests|0", "Information|noted|Caller|3"}, oTarget.Lines)
     End Sub
 
     <Fact>
@@ -187,12 +188,13 @@ Public Class ToolsTests
     <Fact>
     Public Sub SafeCollectionRemovesBoxedValuesByValue()
         Dim oList As New SafeCollection
-        oList.Add(5) : oList.Add(6) : oList.Add(5)
+        oList.Add("a") : oList.Add(Nothing) : oList.Add(0) : oList.Add(5) : oList.Add(6) : oList.Add(5)
 
+        Assert.True(oList.Remove(0))
         Assert.True(oList.Remove(5))
         Assert.False(oList.Remove(7))
 
-        Assert.Equal(New Object() {6, 5}, Items(oList))
+        Assert.Equal(New Object() {"a", Nothing, 6, 5}, Items(oList))
     End Sub
 
 End Class
