@@ -258,8 +258,13 @@ Partial Public Class TCPServer
 
                 ' The next BeginAccept is posted right after EndAccept and before this connection
                 ' is vetted, so one slow ClientConnectionAccept handler does not hold up later
-                ' clients. Because of that, this callback can run on several threads at once.
-                Dim oNew As Net.Sockets.Socket = oSocket.EndAccept(oResult)
+                ' clients. Because of that, this callback can run on several threads at once. A
+                ' client that resets before it is accepted leaves oNew Nothing.
+                Dim oNew As Net.Sockets.Socket = Nothing
+                Try
+                    oNew = oSocket.EndAccept(oResult)
+                Catch ex As SocketException
+                End Try
                 'Start listening for new async connection
                 oSocket.BeginAccept(CallBackListen, oSocket)
 
@@ -358,15 +363,15 @@ Partial Public Class TCPServer
                 End If
                 oServerSocket.Listen(Setting.ListenBacklog)
 
-                'The Socket is no longer the active connection. Instead, the WorkSocket. The AcceptedCallback must be supplied as well as the Server Socket
-                oServerSocket.BeginAccept(CallBackListen, oServerSocket)
-                LogWrite("SERVER WAIT for " & CStr(Setting.MaxClientCount) & " clients")
-
-                ' The pool is built only once. Quit sets it to Nothing, so a later StartListen
-                ' builds a fresh one.
+                ' The pool is built only once, before the first client is accepted. Quit sets it
+                ' to Nothing, so a later StartListen builds a fresh one.
                 If oThreadPool Is Nothing AndAlso Setting.ThreadPool > 0 Then
                     oThreadPool = New DALRADEXTools.ThreadPool(Setting.ThreadPool)
                 End If
+
+                'The Socket is no longer the active connection. Instead, the WorkSocket. The AcceptedCallback must be supplied as well as the Server Socket
+                oServerSocket.BeginAccept(CallBackListen, oServerSocket)
+                LogWrite("SERVER WAIT for " & CStr(Setting.MaxClientCount) & " clients")
 
                 'Käynnistä thread timeoutien checkausta varten (aikaisemmin onclientconnection eventissä)
                 If Setting.CheckTimeouts Then
@@ -379,6 +384,8 @@ Partial Public Class TCPServer
                 Return True
             Catch
                 LogAppError(System.Reflection.MethodInfo.GetCurrentMethod.Name)
+                If oServerSocket IsNot Nothing Then oServerSocket.Close()
+                bQuit = True
                 Return False
             End Try
         End Function
