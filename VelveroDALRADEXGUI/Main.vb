@@ -239,11 +239,8 @@ Module Main
       End While
 
       ' The reader must be closed before the delete, or the file is still open. The request is
-      ' deleted before the message is written, so a later failure loses it.
+      ' deleted once the message is written, so a failure keeps it.
       fileLogReader.Close()
-
-      ' Delete transaction request file
-      File.Delete(sRequestFile)
 
       Dim sRequestText As StreamWriter
 
@@ -257,6 +254,9 @@ Module Main
       sRequestText = New StreamWriter(sInputFolder & "xml_msg.dat")
       sRequestText.WriteLine(sXmlMessage)
       sRequestText.Close()
+
+      ' Delete transaction request file
+      File.Delete(sRequestFile)
 
     Catch
       WriteLog("AppError: HandleTransactionRequest")
