@@ -212,6 +212,11 @@ Implements IServer, IStatProvider, ISettingsProvider, ISettings
     oTCP.ReadySet()
     Return Velvero.DALRADEXInterface.DALRADEXResponse.Status_FAILED
    End If
+   ' Without bReceiveReply the frame is only sent, and the next frame is left to the host.
+   If Not bReceiveReply Then
+    oTCP.ReadySet()
+    Return DALRADEXResponse.Status_OK
+   End If
 
    oBA = New ByteArray
    lConnectionStartTime = Now.Ticks \ 10000

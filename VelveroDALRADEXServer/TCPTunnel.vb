@@ -213,9 +213,9 @@ Public Class TCPTunnel
 			oServer.Settings.Write("ListenBacklog", Setting.ListenBacklog)
 			oServer.Settings.Write("ConnectionTimeout", Setting.ConnectionTimeout)
 
-            oServer.StartListen(Setting.ServerPort)
+            bApplicationRunning = oServer.StartListen(Setting.ServerPort)
             Log.Write("Start " & Name)
-            Return True
+            Return bApplicationRunning
         Catch
             Log.AppError(System.Reflection.MethodInfo.GetCurrentMethod.Name)
             Return False
@@ -299,7 +299,7 @@ Public Class TCPTunnel
 
             oStats.Connections += 1
             oStats.ConnectionsActive += 1
-            Log.Write("ConnectionOpen " & oTCP.RemoteIP & ":" & CStr(oTCP.RemotePort) & ":" & CStr(oTCP.RemotePort), oTCP.ConnectionID)
+            Log.Write("ConnectionOpen " & oTCP.RemoteIP & ":" & CStr(oTCP.RemotePort), oTCP.ConnectionID)
 
 
             Dim oTunnel As New Tunnel(Nothing)

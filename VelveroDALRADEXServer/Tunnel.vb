@@ -64,6 +64,8 @@ Friend Class Tunnel
     End Class
 
     Private arrCommandPool As New SafeCollection
+    ' How long Command waits for its reply: ten minutes, as the Tunnel application waits for its own.
+    Private Const iReplyTimeout As Integer = 600000
 
 
     Public Sub New(ByRef oClient As TCPClient)
@@ -137,7 +139,8 @@ Friend Class Tunnel
                 Return DALRADEXInterface.DALRADEXResponse.Status_FAILED
             End If
 
-            Do While oClient.IsConnected
+            Dim oReplyEnd As Date = Now.AddMilliseconds(iReplyTimeout)
+            Do While oClient.IsConnected AndAlso Now < oReplyEnd
                 If oPool.Executed Then
                     arrCommandPool.Remove(oPool)
                     Return New DALRADEXInterface.DALRADEXResponse(oPool.Response.Status, oPool.Response.Data)
@@ -146,6 +149,7 @@ Friend Class Tunnel
                     oPool.ReplyEvent.WaitOne(200, False)
                 End If
             Loop
+            arrCommandPool.Remove(oPool)
             Return DALRADEXInterface.DALRADEXResponse.Status_FAILED
         Catch
             Log.AppError("Command")

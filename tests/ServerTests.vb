@@ -75,6 +75,36 @@ Public Class ServerTests
     End Sub
 
     <Fact>
+    Public Sub TCPSDICommandWithoutReplyOnlySends()
+        Dim oSDI As New Velvero.DALRADEX.Server.TCPSDI, arrAsked As New List(Of Byte())
+        AddHandler oSDI.ConnectionOpen, Sub(ByRef sConnection As String, ByRef lConnectionID As Long) lConnectionID = 5
+        AddHandler oSDI.CommandApplication, Sub(iApplicationID As Integer, lConnectionID As Long, ByRef oCommand As DALRADEXInterface.IMTMSCommand, ByRef oResponse As DALRADEXInterface.IMTMSResponse)
+                                                SyncLock arrAsked : arrAsked.Add(oCommand.Data) : End SyncLock
+                                                oResponse = New DALRADEXInterface.DALRADEXResponse(0, {7})
+                                            End Sub
+        oSDI.Settings.Write("ServerIP", "127.0.0.1") : oSDI.Settings.Write("ServerPort", iSDIPort)
+        Assert.True(oSDI.ServerStart())
+        Try
+            Dim oPeer As New TCPClient
+            Assert.True(oPeer.Connect("127.0.0.1", iSDIPort))
+            Assert.True(Until(Function() oSDI.IsConnection(5)))
+
+            Dim oStart As Date = Now
+            Assert.Equal(0, oSDI.Command(5, 0, New DALRADEXInterface.DALRADEXCommand(0, {1, 2}), False).Status)
+            Assert.True((Now - oStart).TotalSeconds < 5)
+            Assert.True(oPeer.WaitData(5000, 2))
+            Assert.Equal({1, 2}, oPeer.Receive())
+
+            ' The next frame from the peer is the host's, not the reply to that command.
+            oPeer.Send(Bytes(CShort(1), CByte(9)))
+            Assert.True(Until(Function() arrAsked.Count = 1))
+            Assert.Equal({9}, arrAsked(0))
+        Finally
+            oSDI.ServerStop()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ConnectionsReachEveryApplication()
         Using oServer As New ServerProcess(Servers() & TestModule(30001) & TestModule(30002))
             Dim oPeer As New TunnelPeer(iTunnelPort)
