@@ -474,7 +474,7 @@ Public Class Baxi
                 While result = inputString.InputMissing
                     result = GetInputString(GetTextByEnum(eMessages.AuthorizationCodeMissing), authCode, authCodeLen)
                 End While
-                If result = inputString.InputCancelled Then
+                If result = inputString.InputError OrElse result = inputString.InputCancelled Then
                     lastTransactionAmount = -1
                     lastReceiptNumber = -1
                     Return False
@@ -671,7 +671,9 @@ Public Class Baxi
             'Set marker that the applciation is stopped
             bApplicationRunning = False
             Log.Write("Stop " & Name)
-            ' The host thread stops on its next poll once the running flag is cleared.
+            ' The host thread stops on its next poll once the running flag and its field are
+            ' cleared; the next request for the bank starts another.
+            oHostConnectionThread = Nothing
             If oTCP IsNot Nothing Then
                 RemoveHandler oTCP.Message, AddressOf oTCPEventSink_Message
                 oTCP.Quit()
@@ -710,10 +712,8 @@ Public Class Baxi
     Private Function WaitLocalmode() As Boolean
 
         Do
-            ' The flag is cleared on every pass, so only a local-mode result that arrives
-            ' during the sleep below ends the wait.
-            bLocalMode = False
-
+            ' ClearTransactionData cleared the flag before the request went to the ITU, so a
+            ' local-mode result that came at any time since then ends the wait.
             iTimeout = iTimeout - 50
             System.Threading.Thread.Sleep(50)
             ' Any message from the ITU sets bResetTimer and restarts the full timeout, so an
@@ -1020,8 +1020,8 @@ Public Class Baxi
                             Log.Debug("Data from ITU to HOST through ECR")
                             'Start HostConnection thread
                             If oHostConnectionThread Is Nothing Then
-                                ' The host thread is started once, by the first request bound
-                                ' for the bank.
+                                ' The host thread is started by the first request bound for
+                                ' the bank after each start.
                                 oHostConnectionThread = New Thread(AddressOf HostConnection)
                                 oHostConnectionThread.Start()
                             End If
@@ -1386,10 +1386,11 @@ Public Class Baxi
     End Sub
     ''' <summary>
     ''' Called at the start of every request so tags from the previous transaction cannot leak
-    ''' into its reply. It also rearms the WaitLocalmode timeout.
+    ''' into its reply. It also rearms the WaitLocalmode timeout and clears its result flag.
     ''' </summary>
     Private Sub ClearTransactionData()
         Try
+            bLocalMode = False
             bResetTimer = False
             iTimeout = Setting.WaitDialogTimeout
             While oTagsFromECR.Count > 0 : oTagsFromECR.DeleteTag(0) : End While 'Transaction data
@@ -1413,7 +1414,7 @@ Public Class Baxi
                             ' When blank-line removal is on, a LF is kept only if the next
                             ' byte is not also a LF, so a run of LFs collapses to one. For
                             ' example "A" LF LF LF "B" becomes "A" LF "B".
-                            If sReceiptData(i + 1) <> 10 Then result(p) = sReceiptData(i) : p = p + 1
+                            If i = UBound(sReceiptData) OrElse sReceiptData(i + 1) <> 10 Then result(p) = sReceiptData(i) : p = p + 1
                         Else
                             result(p) = sReceiptData(i) : p = p + 1
                         End If

@@ -283,7 +283,9 @@ Implements IApplication, IStatProvider, ISettingsProvider, ISettings
 
         If oPed.IsConnected Then
             Log.Write("Ped connected")
-            oWorker.Start()
+            ' One worker serves every connect; ServerStop ends it, so the next start makes another.
+            If oWorker Is Nothing Then oWorker = New Threading.Thread(AddressOf ThreadWorker)
+            If (oWorker.ThreadState And ThreadState.Unstarted) <> 0 Then oWorker.Start()
             Return True
         End If
 
@@ -297,7 +299,9 @@ Implements IApplication, IStatProvider, ISettingsProvider, ISettings
         ' current pass.
         While oWorker Is Thread.CurrentThread
             Try
-                If oPed IsNot Nothing AndAlso oPed.IsConnected AndAlso oPed.WaitData(50, 1) Then
+                ' A busy line is looked at on every pass, so that its ACK timeout frees it even
+                ' when nothing arrives.
+                If oPed IsNot Nothing AndAlso oPed.IsConnected AndAlso (oPed.WaitData(50, 1) OrElse bLineBusy) Then
                     ' Stops Command from sending while incoming data is handled.
                     oWaitLine.Reset()
                     oPedRS_Received(oPed, oPed.ReceiveBufferLen)

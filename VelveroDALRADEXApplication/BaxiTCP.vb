@@ -368,7 +368,8 @@ Public Class BaxiTCP
             ' A missing or unreadable DeviceAttribute.xml only adds to a stat here.
             ' Send_Device_Attribute then returns Nothing for every connection.
             If arrDeviceAttribute Is Nothing Then oStats.LoadDeviceAttributeFailed += 1
-            ' LoadTerminals adds to arrTerminals without clearing it.
+            ' LoadTerminals adds the terminals that arrTerminals does not hold yet, so a restart
+            ' keeps the ones it knows.
             If File.Exists(Setting.ApplicationFolder & "Terminals.xml") Then LoadTerminals(FileMisc.FileRead(Setting.ApplicationFolder & "Terminals.xml"))
 
             ' Only one identification thread is started. The thread clears this field when it
@@ -1149,7 +1150,7 @@ Public Class BaxiTCP
                         ' the terminals added before it stay in the list.
                         oTerminal.ID = term.Attributes("ID").Value
                         oTerminal.Name = term.Attributes("Name").Value
-                        arrTerminals.Add(oTerminal)
+                        If GetTerminalByID(oTerminal.ID) Is Nothing Then arrTerminals.Add(oTerminal)
                     Case Else
                         Log.Write("LoadTerminals: Unknown node " & term.Name)
                 End Select
@@ -1270,9 +1271,9 @@ Public Class BaxiTCP
                         For Each oMatchingTerminal In arrTerminals
                             If oMatchingTerminal.Name = "" Then
                                 Dim sNewName As String = ""
-                                ' Only result 2, or result 1 with non-empty input, leaves this
-                                ' loop. Any other result, including a failed GUI call
-                                ' returning 0, shows the prompt again.
+                                ' Result 1 with empty input shows the prompt again. Any other
+                                ' result, including a failed GUI call returning 0, leaves this
+                                ' loop, and an unnamed terminal is asked for on the next pass.
                                 While True
                                     Select Case GetInputString(GetTextByEnum(eMessages.GiveTerminalName) & oMatchingTerminal.ID, sNewName, Setting.GuiAppId, 15, oMatchingTerminal.ID)
                                         Case 2 'input aborted
@@ -1283,6 +1284,8 @@ Public Class BaxiTCP
                                             Exit While
                                         Case 1 'ok
                                             If sNewName <> "" Then oMatchingTerminal.Name = sNewName : Exit While
+                                        Case Else
+                                            Exit While
                                     End Select
                                 End While
                                 ' Saved after each naming, so a name is on disk even if
@@ -1310,6 +1313,8 @@ Public Class BaxiTCP
                 End If
             Catch
                 Log.AppError("ThreadConnectionList")
+                ' A pass that fails frees command 1 as a finished one does.
+                bConnectionListExec = False
             End Try
         End While
         ' Cleared so that a later ServerStart creates a new thread.

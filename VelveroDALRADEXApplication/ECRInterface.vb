@@ -619,7 +619,7 @@ Public Class ECRInterface
                         Log.AppError("SettingWrite", "Failed to parse Setting.CloseBatchTime " & sTmp)
                         ' The fallback is two minutes from now. The setting text is kept, so
                         ' RequestJobs still schedules a close.
-                        oCmpDate = New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute + 2, Now.Second)
+                        oCmpDate = New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, Now.Second).AddMinutes(2)
                     End Try
 
                 Case "polldelay"
@@ -1084,7 +1084,7 @@ Public Class ECRInterface
                     Dim retValReceiptOpen As DALRADEXStatus = ReceiptOpen(receiptId)
                     If retValReceiptOpen = DALRADEXStatus.ReceitpAlreadyOpen Then
                         ReceiptClose(True)
-                        ReceiptOpen(receiptId)
+                        retValReceiptOpen = ReceiptOpen(receiptId)
                     End If
 
                     If retValReceiptOpen <> DALRADEXStatus.OK Then

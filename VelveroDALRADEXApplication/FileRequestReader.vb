@@ -180,9 +180,9 @@ Public Class FileRequestReader
 
             Log.Write("Start " & Name)
 
-            ' Only one polling thread is created per instance, because the reference is never
-            ' cleared.
-            If oThreadFilePolling Is Nothing Then
+            ' Only one polling thread runs per instance; one that ended with ServerStop is
+            ' replaced.
+            If oThreadFilePolling Is Nothing OrElse Not oThreadFilePolling.IsAlive Then
                 oThreadFilePolling = New System.Threading.Thread(AddressOf FilePolling)
                 oThreadFilePolling.Start()
             End If
@@ -364,11 +364,11 @@ Public Class FileRequestReader
                             ' output folder, so a PosId that contains path parts leading elsewhere
                             ' writes nothing.
                             If IsInOutputFolder(sOutputFileName) Then
-                                Dim sw As New System.IO.StreamWriter(sOutputFileName)
                                 ' StreamWriter with only a path replaces any existing file.
                                 ' WriteLine adds one more newline after the token's last line.
-                                sw.WriteLine(sEFTToken)
-                                sw.Close()
+                                Using sw As New System.IO.StreamWriter(sOutputFileName)
+                                    sw.WriteLine(sEFTToken)
+                                End Using
                             Else
                                 Log.Write("Error, value of 'PosId' does not give a file name in the output folder")
                             End If

@@ -24,8 +24,8 @@ Public Class ML30RS
     Private sLongName As String = "AppML30RS" & " v" & Mid(System.Reflection.Assembly.GetExecutingAssembly().FullName, InStr(System.Reflection.Assembly.GetExecutingAssembly().FullName, "Version=") + 8, 3)
     Private Log As New LogWriter("AppML30RS.Application", sDefaultShortName)
     '/// Workers ///
-    Private ReadOnly oWorker As New Thread(AddressOf ThreadWorker)
-    Private ReadOnly oChecker As New Thread(AddressOf ThreadChecker)
+    Private oWorker As New Thread(AddressOf ThreadWorker)
+    Private oChecker As New Thread(AddressOf ThreadChecker)
     '/// Structures, Classes and Enums ///
     Private ReadOnly oMux As New Mux
     Private ReadOnly oWaitResp As New WaitHandle
@@ -316,7 +316,9 @@ Public Class ML30RS
             oPck.ReplyExpected = bReplyExpected
             ' The packet is queued before the first send because UpdateACK only records ACKs for
             ' message ids in arrTunnelPacketsSent. It stays queued after the ACK so HandleMessage
-            ' can find it by CmdSeq when the TunnelReply arrives.
+            ' can find it by CmdSeq when the TunnelReply arrives, until its message id comes
+            ' round again: an older packet under the same id is dropped here.
+            RemoveSentPackagesFromQueues(iMsgID)
             arrTunnelPacketsSent.Add(oPck)
 
             For iRetry = 1 To Setting.SendRetryCounter
@@ -454,7 +456,7 @@ ReadFirst:
                         For iStep = 0 To arrToSend.Len - 1
                             '/// ------------------Check for header start-----------------
                             If arrToSend.ValueByte(iStep) = 1 Then
-                                If arrToSend.Len < iStep + 3 Then
+                                If arrToSend.Len < iStep + 4 Then
                                     '/// Could not get header start byte ///
                                     Log.Debug("oPedRS_Received_Extented_Frame: Could not resolve header start - waiting " & Setting.WaitResolveTime)
 
@@ -565,6 +567,8 @@ ReadFirst:
                         '/// Whole packet resolved, exit loop ///
                         Exit Do
                     Loop
+                    ' The frame is collected; bytes that came meanwhile start afresh.
+                    arrToSend.Array = Nothing
                 End If
             Loop
             ' This runs once per drained buffer, with every frame found in this call.
@@ -1324,8 +1328,9 @@ ReadFirst:
                         'Return ac set to original value 
                         oMan.ACUFrame = Setting.ACUFrame
                         ' This leaves iStep on the last byte of the inner packet, so Next moves on
-                        ' to the next frame.
-                        iStep = arrResolved.Length + iStep - 1
+                        ' to the next frame. An inner packet without an end leaves iStep where it
+                        ' starts, and the scan goes on from the next byte.
+                        If arrResolved IsNot Nothing Then iStep = arrResolved.Length + iStep - 1
                     End If
                 End If
             Next
@@ -1550,6 +1555,12 @@ ReadFirst:
 #Region " StartStop "
     Private Function StartThreads()
         Try
+            ' After ServerStop the old threads end their pass, and new ones take their place.
+            If bQuit Then
+                oWorker.Join() : oChecker.Join()
+                oWorker = New Thread(AddressOf ThreadWorker) : oChecker = New Thread(AddressOf ThreadChecker)
+                bQuit = False
+            End If
             oWorker.Start()
             oChecker.Start()
         Catch

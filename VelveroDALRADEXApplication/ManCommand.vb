@@ -185,9 +185,9 @@ Public Class ManCommand
 
 	Private Shared Function PacketGet_0(ByVal oCMD As ManCommand) As Byte()
 		' The 5-byte header plus four 4-byte ints gives 21. The length byte counts the 16 int
-		' bytes plus the data. Example: 10 data bytes give 26 in the length byte and a 31-byte
-		' frame.
-		If oCMD.DataLen > 249 Then Return Nothing
+		' bytes plus the data, so it holds at most 239 data bytes. Example: 10 data bytes give 26
+		' in the length byte and a 31-byte frame.
+		If oCMD.DataLen > 239 Then Return Nothing
 		Dim buf As BufferAllocated = New BufferAllocated(21 + oCMD.DataLen)
 		buf.Write(CType(&HF1, Byte))
 		buf.Write(CType(&HF1, Byte))
@@ -204,10 +204,10 @@ Public Class ManCommand
 	End Function
 
 	Private Shared Function PacketGet_1(ByVal oCMD As ManCommand) As Byte()
-		If oCMD.DataLen > 249 Then Return Nothing
+		If oCMD.DataLen > 247 Then Return Nothing
 		Dim buf As BufferAllocated = New BufferAllocated(13 + oCMD.DataLen)
 		' Reply layout: a 5-byte header, Status at 5, data length at 9 and data from 13. The
-		' length byte counts 8 plus the data, so the frame is 13 + DataLen bytes.
+		' length byte counts 8 plus the data (at most 247 bytes), so the frame is 13 + DataLen bytes.
 		buf.Write(Int2Bytes(&HF1F1F100))
 		buf.Write(CType(8 + oCMD.DataLen, Byte))
 		buf.Write(Int2Bytes(oCMD.Status))
@@ -218,7 +218,7 @@ Public Class ManCommand
 	End Function
 
 	Private Shared Function PacketGet_2(ByVal oCMD As ManCommand) As Byte()
-		If oCMD.DataLen > 249 Then Return Nothing
+		If oCMD.DataLen > 239 Then Return Nothing
 		Dim buf As BufferAllocated = New BufferAllocated(21 + oCMD.DataLen)
 		buf.Write(CType(&HF1, Byte))
 		buf.Write(CType(&HF1, Byte))
@@ -235,7 +235,7 @@ Public Class ManCommand
 	End Function
 
 	Private Shared Function PacketGet_3(ByVal oCMD As ManCommand) As Byte()
-		If oCMD.DataLen > 249 Then Return Nothing
+		If oCMD.DataLen > 247 Then Return Nothing
 		Dim buf As BufferAllocated = New BufferAllocated(13 + oCMD.DataLen)
 		buf.Write(Int2Bytes(&HF1F1F101))
 		buf.Write(CType(8 + oCMD.DataLen, Byte))
@@ -247,7 +247,7 @@ Public Class ManCommand
 	End Function
 
 	Private Shared Function PacketGet_4(ByVal oCMD As ManCommand) As Byte()
-		If oCMD.DataLen > 249 Then Return Nothing
+		If oCMD.DataLen > 239 Then Return Nothing
 		Dim buf As BufferAllocated = New BufferAllocated(21 + oCMD.DataLen)
 		buf.Write(CType(&HF1, Byte))
 		buf.Write(CType(&HF1, Byte))
@@ -410,7 +410,7 @@ Public Class ManCommand
     End Function
 
     Private Shared Function PacketGet_19(ByVal oCMD As ManCommand) As Byte()
-        If oCMD.DataLen > 249 Then Return Nothing
+        If oCMD.DataLen > 239 Then Return Nothing
         Dim buf As BufferAllocated = New BufferAllocated(21 + oCMD.DataLen)
         buf.Write(CType(&HF1, Byte))
         buf.Write(CType(&HF1, Byte))
@@ -453,7 +453,7 @@ Public Class ManCommand
             Else
                 ' NO ACU FRAME
                 Dim I As Integer = 0
-                While sPacket.Length > 2 + I
+                While sPacket.Length > 3 + I
                     ' Without ACU framing only types 8 to 17 (Big through EncBig2Reply) count as a
                     ' start. Normal, NoReply and Reset do not. When none matches, the return is
                     ' the position where scanning stopped.

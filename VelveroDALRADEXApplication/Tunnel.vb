@@ -426,16 +426,16 @@ Partial Public Class Tunnel
 
                         ' The sorted list is rebuilt from every entry in arrConnections, keyed by
                         ' TunnelReg, so terminals are offered in registration order. Entries not
-                        ' yet registered keep TunnelReg 0 and sort first. SortedList.Add throws on
-                        ' a duplicate key, so two connections with the same TunnelReg end in the
-                        ' outer Catch with Status_FAILED.
+                        ' yet registered keep TunnelReg 0 and sort first. A reference that is
+                        ' listed already (several unregistered entries share 0) keeps its first
+                        ' connection.
                         Dim arrSortedList As New SortedList
                         For Each oConnection As ConnectionList In arrSortedConnections
                             arrSortedConnections.Remove(oConnection)
                         Next
 
                         For Each oConnection As ConnectionList In arrConnections
-                            arrSortedList.Add(oConnection.TunnelReg, oConnection.ConnectionID)
+                            If Not arrSortedList.ContainsKey(oConnection.TunnelReg) Then arrSortedList.Add(oConnection.TunnelReg, oConnection.ConnectionID)
                         Next
 
                         ' Keys come back in ascending order. For example, references 7, 3 and 12
@@ -810,9 +810,10 @@ Partial Public Class Tunnel
             Dim oPAcketData() As Byte
             Dim oBuffer As New BufferAllocatedDynamic
 
-            ' Draining continues while either the socket or the local buffer still holds bytes.
-            ' One event can therefore carry several frames.
-            Do While oSender.ReceiveBufferLen <> 0 OrElse oBuffer.Len <> 0
+            ' Draining continues while the socket holds bytes, and while a frame begun in the
+            ' local buffer waits for the rest of its bytes, as long as the connection stays. One
+            ' event can therefore carry several frames.
+            Do While oSender.ReceiveBufferLen <> 0 OrElse (oBuffer.Len <> 0 AndAlso oSender.WaitData(Integer.MaxValue))
                 oBuffer.Write(oSender.Receive)
                 ' Check if it is a ACU frame
                 Do
@@ -1152,14 +1153,15 @@ Partial Public Class Tunnel
             oPacket.CommandNumber = oCommand.Sequence
             oPacket.PacketType = ManCommand.ePacketType.CommandFromMobileTerminal
 
+            ' The command is registered for matching before the send, so that a quick reply finds
+            ' it. It leaves the list when the send fails, the reply comes or the wait ends.
+            arrCommands.Add(oCommand)
+
             If oConnection.Send(oPacket.PacketGet) = False Then
                 ' Failed
+                arrCommands.Remove(oCommand)
                 Return DALRADEXResponse.Status_FAILED
             End If
-
-            ' The command is registered for matching only after a successful send. It is removed
-            ' from the list only when the reply arrives in time.
-            arrCommands.Add(oCommand)
 
             ' Wait for response
             If oCommand.WaitResponse.WaitOne(iTimeOut, False) = True Then
@@ -1169,6 +1171,7 @@ Partial Public Class Tunnel
                 Return New DALRADEXResponse(DALRADEXStatus.OK, oPacket.PacketGet())
             Else
                 ' Failed
+                arrCommands.Remove(oCommand)
                 Return DALRADEXResponse.Status_FAILED
             End If
 

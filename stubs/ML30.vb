@@ -13,13 +13,15 @@ Imports Velvero.DALRADEXTools
 ''' with a tunnel reply of the same command number: status 0 and, for a payment (BER-TLV with the
 ''' amount tag), the approval tag and the amount it was given. Options: nack (refuses each
 ''' data frame), silent (ACKs but never answers), request=&lt;application&gt;:&lt;command&gt;:&lt;text&gt;
-''' (a request of its own, once at the start).
+''' (a request of its own, once at the start), split (writes a data frame's first three bytes, then
+''' the rest a moment later), open (answers the first receipt open, 251, with 7: a receipt is open).
 ''' </summary>
 Public Class ML30Terminal
 
     Private ReadOnly oReader, oWriter As Stream
     Private ReadOnly oOut As TextWriter
-    Private ReadOnly bNack, bSilent As Boolean
+    Private ReadOnly bNack, bSilent, bSplit As Boolean
+    Private bReceiptOpen As Boolean
     Private ReadOnly sRequest As String
     Private ReadOnly oAcks As New BlockingCollection(Of Integer)
     Private iMessageID As Integer
@@ -30,6 +32,8 @@ Public Class ML30Terminal
         Me.oOut = oOut
         bNack = arrOptions.Contains("nack")
         bSilent = arrOptions.Contains("silent")
+        bSplit = arrOptions.Contains("split")
+        bReceiptOpen = arrOptions.Contains("open")
         sRequest = arrOptions.FirstOrDefault(Function(sOption) sOption.StartsWith("request="))
     End Sub
 
@@ -55,7 +59,9 @@ Public Class ML30Terminal
         oFrame.Append(arrData)
         Dim arrFrame() As Byte = New Byte() {1}.Concat(oFrame.ArrayGet()).ToArray()
         SyncLock oWriter
-            oWriter.Write(arrFrame, 0, arrFrame.Length)
+            Dim iFirst As Integer = If(bSplit AndAlso arrData IsNot Nothing, 3, 0)
+            If iFirst > 0 Then oWriter.Write(arrFrame, 0, iFirst) : oWriter.Flush() : Thread.Sleep(300)
+            oWriter.Write(arrFrame, iFirst, arrFrame.Length - iFirst)
             oWriter.Flush()
         End SyncLock
     End Sub
@@ -145,9 +151,11 @@ Public Class ML30Terminal
         End If
         Write("gets " & CStr(iNumber) & " " & CStr(iCommand) & " " & GeneralConvert.Bytes2Hex(arrData))
         If bSilent Then Return
+        Dim iAnswerStatus As Integer = If(bReceiptOpen AndAlso iCommand = 251, 7, 0)
+        If iCommand = 251 Then bReceiptOpen = False
         Start(Sub()
                   Thread.Sleep(300)
-                  Send(NextID(), &H24, Wrap(Tunnel(&HC, iNumber, iApplication, 0, iCommand, Answer(arrData))))
+                  Send(NextID(), &H24, Wrap(Tunnel(&HC, iNumber, iApplication, iAnswerStatus, iCommand, Answer(arrData))))
               End Sub)
     End Sub
 

@@ -115,9 +115,10 @@ Public Class Terminal
         End If
         Dim sResult As String = If(bDecline, "DECLINED", "APPROVED")
         Dim sAmount As String = (lAmount \ 100).ToString() & "." & (lAmount Mod 100).ToString("00")
-        ' Baxi takes the first receipt as the control receipt, the second as the customer's.
+        ' Baxi takes the first receipt as the control receipt, the second as the customer's; each
+        ' line ends with its line feed.
         For Each sReceipt As String In {"MERCHANT", "CUSTOMER"}
-            Ask("B0 0" & sReceipt & vbLf & TypeName(sType) & " " & sAmount & vbLf & "CARD ****0010" & vbLf & "AUTH " & sAuth & vbLf & sResult)
+            Ask("B0 0" & sReceipt & vbLf & TypeName(sType) & " " & sAmount & vbLf & "CARD ****0010" & vbLf & "AUTH " & sAuth & vbLf & sResult & vbLf)
         Next
         If bDecline Then
             Ask("D!")

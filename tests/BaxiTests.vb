@@ -12,13 +12,13 @@ Public Class BaxiTests
     Private Const sBaxiTCP As String = "<module class=""Velvero.DALRADEX.Application.BaxiTCP""><setting setting=""ApplicationFolder"" value=""baxitcp/""/></module>"
     Private Const sPurchase As String = "ReceiptId=5" & vbLf & "Amount=2500" & vbLf & "TransactionCode=0" & vbLf
 
-    Private Function Modules(ByVal sLink As String, Optional ByVal sBaxiSettings As String = "", Optional ByVal sEcrSettings As String = "") As String
+    Private Function Modules(ByVal sLink As String, Optional ByVal sBaxiSettings As String = "", Optional ByVal sEcrSettings As String = "", Optional ByVal sGuiSettings As String = "") As String
         Return "<module class=""Velvero.DALRADEX.Server.TCPSDI""><setting setting=""ServerIP"" value=""127.0.0.1""/><setting setting=""ServerPort"" value=""" & iSDIPort & """/></module>" &
                "<module class=""Velvero.DALRADEX.Server.TCPTunnel""><setting setting=""ServerIP"" value=""127.0.0.1""/><setting setting=""ServerPort"" value=""" & iTunnelPort & """/></module>" &
                "<module class=""Velvero.DALRADEX.Application.ECRInterface""><setting setting=""ApplicationFolder"" value=""ecr/""/><setting setting=""TerminalAppId"" value=""20895""/>" & sEcrSettings & "</module>" &
                "<module class=""Velvero.DALRADEX.Application.FileRequestReader""><setting setting=""EcrAppId"" value=""20900""/>" &
                "<setting setting=""InputPath"" value=""In/""/><setting setting=""OutputPath"" value=""Out/""/></module>" &
-               "<module class=""Velvero.Stubs.GuiClient"" assembly=""" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Stubs.exe") & """/>" &
+               "<module class=""Velvero.Stubs.GuiClient"" assembly=""" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Stubs.exe") & """>" & sGuiSettings & "</module>" &
                "<module class=""Velvero.DALRADEX.Application.Baxi""><setting setting=""ApplicationFolder"" value=""baxi/""/>" &
                "<setting setting=""ServerIP"" value=""127.0.0.1""/><setting setting=""ServerPort"" value=""" & iBankPort & """/>" & sBaxiSettings & "</module>" & sLink
     End Function
@@ -131,6 +131,46 @@ Public Class BaxiTests
             Assert.Equal(0, New ServerTests.TunnelPeer(iTunnelPort).Ask(20895, 15, Nothing).Status)
             Assert.True(StandIns().Split({"11" & ChrW(&H1C)}, StringSplitOptions.None).Length > iBefore)
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' An identification pass that fails (its device attributes unreadable) or that the GUI
+    ''' can't answer (two terminals to name) ends, and command 1 is served again.
+    ''' </summary>
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub FailedIdentificationFreesCommandOne(ByVal bBrokenAttributes As Boolean)
+        Dim sFolder As String = TempFolder() & "/"
+        If bBrokenAttributes Then
+            File.WriteAllText(sFolder & "DeviceAttribute.xml", "<broken")
+            File.WriteAllText(sFolder & "Terminals.xml", "<Terminals><Terminal ID=""12345678"" Name=""front""/></Terminals>")
+        End If
+        Using oServer As New ServerProcess(Modules("<module class=""Velvero.DALRADEX.Application.BaxiTCP""><setting setting=""ApplicationFolder"" value=""" & sFolder & """/></module>",
+                                                   sGuiSettings:="<setting setting=""Answer"" value=""0""/>"))
+            If bBrokenAttributes Then
+                Dim oClient As New Net.Sockets.TcpClient("127.0.0.1", iSDIPort)
+                Assert.True(oServer.WaitFor("ThreadConnectionList"))
+            Else
+                Terminal("id=AAAAAAAA") : Terminal("id=BBBBBBBB")
+                Assert.True(oServer.WaitFor("Adding New terminal: BBBBBBBB"))
+            End If
+            Dim oPeer As New ServerTests.TunnelPeer(iTunnelPort)
+            Assert.True(Until(Function() oPeer.Ask(20796, 1, {97}).Status = 0))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RestartKeepsEachSavedTerminalOnce()
+        Dim sFolder As String = TempFolder() & "/"
+        File.WriteAllText(sFolder & "Terminals.xml", "<Terminals><Terminal ID=""12345678"" Name=""front""/></Terminals>")
+        Dim oBaxiTCP As DALRADEXInterface.IApplication = New DALRADEX.Application.BaxiTCP
+        oBaxiTCP.Settings.Write("ApplicationFolder", sFolder)
+        For i As Integer = 1 To 2
+            Assert.True(oBaxiTCP.ServerStart())
+            Assert.True(oBaxiTCP.ServerStop())
+        Next
+        Assert.Single(Xml.Linq.XDocument.Load(sFolder & "Terminals.xml").Root.Elements("Terminal"))
     End Sub
 
     <Fact>

@@ -61,6 +61,20 @@ Public Class EcrTests
     End Function
 
     <Fact>
+    Public Sub MailboxIsReadAgainAfterARestart()
+        Dim sFolder As String = TempFolder() & "/"
+        Dim oReader As DALRADEXInterface.IApplication = New FileRequestReader
+        oReader.Settings.Write("InputPath", sFolder) : oReader.Settings.Write("OutputPath", sFolder)
+        Assert.True(oReader.ServerStart())
+        Assert.True(oReader.ServerStop())
+        Threading.Thread.Sleep(1000)
+        Assert.True(oReader.ServerStart())
+        File.WriteAllText(sFolder & "xml_msg.dat", "<xLiteRq/>")
+        Assert.True(Until(Function() Not File.Exists(sFolder & "xml_msg.dat")))
+        oReader.ServerStop()
+    End Sub
+
+    <Fact>
     Public Sub PaymentWithoutTerminalAnswersItsErrorCode()
         Using oServer As New ServerProcess(Modules())
             Assert.Contains("ResponseStatus = 28" & Environment.NewLine & "ResponseText = Command failed" & Environment.NewLine,

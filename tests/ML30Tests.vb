@@ -58,15 +58,19 @@ Public Class ML30Tests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub PaymentFromECRInterfaceIsApproved()
+    ''' <summary>Approved; with the extensions, also on a terminal that still holds a receipt open.</summary>
+    <Theory>
+    <InlineData("")>
+    <InlineData("open")>
+    Public Sub PaymentFromECRInterfaceIsApproved(ByVal sReceiptOpen As String)
         Using oLine As New SerialLine(101), oServer As New ServerProcess(
-            "<module class=""Velvero.DALRADEX.Application.ECRInterface""><setting setting=""ApplicationFolder"" value=""ecr/""/><setting setting=""TerminalAppId"" value=""20896""/></module>" &
+            "<module class=""Velvero.DALRADEX.Application.ECRInterface""><setting setting=""ApplicationFolder"" value=""ecr/""/><setting setting=""TerminalAppId"" value=""20896""/>" &
+            "<setting setting=""UseExtensions"" value=""" & CStr(sReceiptOpen <> "") & """/></module>" &
             "<module class=""Velvero.DALRADEX.Application.FileRequestReader""><setting setting=""EcrAppId"" value=""20900""/><setting setting=""InputPath"" value=""In/""/><setting setting=""OutputPath"" value=""Out/""/></module>" &
             "<module class=""Velvero.Stubs.GuiClient"" assembly=""" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Stubs.exe") & """/>" &
             "<module class=""Velvero.DALRADEX.Application.ML30RS""><setting setting=""RsPort"" value=""101""/><setting setting=""ApplicationFolder"" value=""ml30/""/></module>",
             "", SerialLine.Shim)
-            Dim oTerminal As New ML30Terminal(oLine.Peer, {}, oStandIn)
+            Dim oTerminal As New ML30Terminal(oLine.Peer, {sReceiptOpen}, oStandIn)
             Start(AddressOf oTerminal.Run)
 
             Dim sAnswer As String = EcrTests.Payment(oServer, "81", "ReceiptId=5" & vbLf & "Amount=2500" & vbLf & "TransactionCode=0" & vbLf)
@@ -77,9 +81,12 @@ Public Class ML30Tests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub TerminalRequestIsAnswered()
-        Using oLine As New SerialLine(101), oServer As ServerProcess = Server(oLine, "", "request=30001:7:hello")
+    ''' <summary>The terminal's request, whole or with its frame in two writes.</summary>
+    <Theory>
+    <InlineData("")>
+    <InlineData("split")>
+    Public Sub TerminalRequestIsAnswered(ByVal sSplit As String)
+        Using oLine As New SerialLine(101), oServer As ServerProcess = Server(oLine, "", "request=30001:7:hello", sSplit)
             Assert.True(oServer.WaitFor("Test30001 command 7 68-65-6C-6C-6F"))
             Assert.True(Until(Function() StandIn().Contains("ML30 answer 0 hello")))
         End Using

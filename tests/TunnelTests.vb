@@ -139,6 +139,24 @@ Public Class TunnelTests
     End Sub
 
     <Fact>
+    Public Sub TerminalRegistersBesideUnregisteredConnections()
+        Using oServer As New ServerProcess(Modules(iTunnelPort))
+            Dim oFirst As New TcpClient("127.0.0.1", iTunnelPort), oSecond As New TcpClient("127.0.0.1", iTunnelPort)
+            Assert.True(oServer.WaitFor("[2] ConnectionOpen"))
+            Dim oTerminal As New Terminal("127.0.0.2", iTunnelPort, 5)
+        End Using
+    End Sub
+
+    ''' <summary>A one-byte length counts 16 (commands) or 8 (replies) bytes besides the data; a frame it can't count isn't built.</summary>
+    <Fact>
+    Public Sub OneByteLengthFramesHoldWhatTheirLengthCounts()
+        Assert.Equal(21 + 239, New ManCommand With {.Data = New Byte(238) {}}.PacketGet().Length)
+        Assert.Null(New ManCommand With {.Data = New Byte(239) {}}.PacketGet())
+        Assert.Equal(13 + 247, New ManCommand With {.PacketType = ManCommand.ePacketType.NormalReply, .Data = New Byte(246) {}}.PacketGet().Length)
+        Assert.Null(New ManCommand With {.PacketType = ManCommand.ePacketType.NormalReply, .Data = New Byte(247) {}}.PacketGet())
+    End Sub
+
+    <Fact>
     Public Sub StoppingClosesTheTunnelConnection()
         Dim oListener As New TcpListener(IPAddress.Loopback, 0)
         oListener.Start()
