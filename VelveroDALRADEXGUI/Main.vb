@@ -206,10 +206,10 @@ Module Main
       Dim sTemp As String
       Dim nIndex As Integer
 
-      Dim fileLogReader As StreamReader = New StreamReader(sRequestFile)
+      Dim requestReader As StreamReader = New StreamReader(sRequestFile)
 
-      While fileLogReader.Peek >= 0
-        sTemp = fileLogReader.ReadLine()
+      While requestReader.Peek >= 0
+        sTemp = requestReader.ReadLine()
 
         ' PosId=1234567
 
@@ -240,9 +240,9 @@ Module Main
 
       ' The reader must be closed before the delete, or the file is still open. The request is
       ' deleted once the message is written, so a failure keeps it.
-      fileLogReader.Close()
+      requestReader.Close()
 
-      Dim sRequestText As StreamWriter
+      Dim messageFile As StreamWriter
 
       ' Create XML message file
       Dim sXmlMessage = "<?xml version=""1.0"" encoding=""utf-8""?><xLiteRq TimeStamp=""" & SecurityElement.Escape(sTimeStamp) & """ PosSequenceNumber=""" & SecurityElement.Escape(sPosId) & """> "
@@ -251,9 +251,9 @@ Module Main
       sXmlMessage = sXmlMessage & """ Amount=""" & SecurityElement.Escape(sAmount) & """ TransactionCode=""" & nTransactionCode & """ Info=""" & SecurityElement.Escape(sInfo) & """ Track2Data="""" /></xLiteRq>"
 
       ' The fixed file name means each run overwrites the previous message.
-      sRequestText = New StreamWriter(sInputFolder & "xml_msg.dat")
-      sRequestText.WriteLine(sXmlMessage)
-      sRequestText.Close()
+      messageFile = New StreamWriter(sInputFolder & "xml_msg.dat")
+      messageFile.WriteLine(sXmlMessage)
+      messageFile.Close()
 
       ' Delete transaction request file
       File.Delete(sRequestFile)
