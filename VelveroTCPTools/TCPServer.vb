@@ -114,7 +114,7 @@ Partial Public Class TCPServer
 
         Private Function SettingReadXML(ByRef oNodeSettings As System.Xml.XmlNode) As Boolean Implements DALRADEXInterface.ISettings.ReadXML
             ' Me is passed so that values read from XML go through SettingWrite.
-            Return DALRADEXTools.SettingBase.ReadXMLTo(oNodeSettings, CType(Me, DALRADEXInterface.ISettings))
+            Return DALRADEXTools.SettingBase.ReadXMLTo(oNodeSettings, Me)
         End Function
 
         Public ReadOnly Property Settings() As DALRADEXInterface.ISettings Implements DALRADEXInterface.ISettingsProvider.Settings
@@ -340,7 +340,7 @@ Partial Public Class TCPServer
         End Sub
 #End Region
 
-#Region "ListenStart()"
+#Region "StartListen()"
         Public Function StartListen(ByVal iPort As Integer) As Boolean
             Try
                 ' The port argument overwrites the stored ServerPort setting.
