@@ -6,7 +6,7 @@ Imports System.Text
 ''' </summary>
 Public NotInheritable Class GeneralConvert
 
-    Private Shared ReadOnly oLatin1 As Encoding = Encoding.GetEncoding(28591)
+    Private Shared ReadOnly oLatin1 As Encoding = Encoding.GetEncoding("ISO-8859-1")
 
     Private Sub New()
     End Sub
@@ -52,7 +52,7 @@ Public NotInheritable Class GeneralConvert
     End Function
 
     Public Shared Function Bytes2Int(ByVal arrBytes() As Byte, ByVal bMSBFirst As Boolean, ByVal iOffset As Integer) As Integer
-        Return CInt(BitConverter.ToInt32(BitConverter.GetBytes(Bytes2Number(arrBytes, iOffset, 4, bMSBFirst)), 0))
+        Return BitConverter.ToInt32(BitConverter.GetBytes(Bytes2Number(arrBytes, iOffset, 4, bMSBFirst)), 0)
     End Function
 
     ''' <summary>Signed, so 0xFFFF gives -1.</summary>
@@ -166,7 +166,7 @@ Public NotInheritable Class GeneralConvert
 
     ''' <summary>Pads with sChar on the left to iLength characters.</summary>
     Public Shared Function TeeEtuMerkki(ByVal sText As String, ByVal sChar As String, ByVal iLength As Integer) As String
-        Return CStr(sText).PadLeft(iLength, CChar(sChar))
+        Return sText.PadLeft(iLength, CChar(sChar))
     End Function
 
     ''' <summary>Pads with spaces on the right to iLength characters.</summary>
@@ -176,12 +176,12 @@ Public NotInheritable Class GeneralConvert
 
     ''' <summary>Pads with sChar on the right to iLength characters.</summary>
     Public Shared Function TeeLoppuMerkki(ByVal sText As String, ByVal sChar As String, ByVal iLength As Integer) As String
-        Return CStr(sText).PadRight(iLength, CChar(sChar))
+        Return sText.PadRight(iLength, CChar(sChar))
     End Function
 
     ''' <summary>The text without the sChar characters that lead it.</summary>
     Public Shared Function PoistaEtuMerkki(ByVal sText As String, ByVal sChar As String) As String
-        Return CStr(sText).TrimStart(CChar(sChar))
+        Return sText.TrimStart(CChar(sChar))
     End Function
 
     ''' <summary>The text before the first sSeparator; sText keeps what follows it (nothing when there is none).</summary>

@@ -66,12 +66,7 @@ Public Class LogWriter
             If TypeOf value Is ILog Then
                 Log = CType(value, ILog)
             ElseIf TypeOf value Is IApplication Then
-                Dim oLogTarget As IApplication = CType(value, IApplication)
-                Dim oLog As Application2Log = New Application2Log(oLogTarget)
-                ' put back App because of byval ref
-                value = oLogTarget
-                ' encapsulate app2log before assigning to ILog
-                Dim oBridge As Application2Log = oLog
+                Dim oBridge As New Application2Log(CType(value, IApplication))
                 ' The bridge takes the names current at assignment; later changes reach it through
                 ' the ShortName and ClassName setters.
                 oBridge.ShortName = sShortName
@@ -536,7 +531,7 @@ Friend Class Application2Log
             ' Field order and types make up the WriteLog parameters: version as Short 1, MTMSID as
             ' Integer, message, source, connection ID as Long. Reordering changes what the command
             ' carries.
-            oParameterBuffer.Append(CType(1, Short)) ' array version
+            oParameterBuffer.Append(1S) ' array version
             oParameterBuffer.Append(MTMSID)
             oParameterBuffer.AppendVar(sMessage)
             oParameterBuffer.AppendVar(sSource)
@@ -563,7 +558,7 @@ Friend Class Application2Log
     Public Function WriteEvent(ByVal eType As System.Diagnostics.EventLogEntryType, ByVal sMessage As String, ByVal sSource As String, ByVal lConnectionID As Long) As Boolean Implements Velvero.DALRADEXInterface.ILog.WriteEvent
         Try
             Dim oParameterBuffer As New ByteArray
-            oParameterBuffer.Append(CType(1, Short)) ' array version
+            oParameterBuffer.Append(1S) ' array version
             oParameterBuffer.Append(MTMSID)
             ' The entry type goes in as an Integer right after MTMSID; the remaining fields follow
             ' the WriteLog order.

@@ -178,14 +178,12 @@ Public Class SafeCollection
     ''' Writes every item from index onward, so the array needs Count free slots from there.
     ''' </summary>
     Public Sub CopyTo(ByVal array As System.Array, ByVal index As Integer) Implements System.Collections.ICollection.CopyTo
-        Dim oObject As Object
         Dim oEnumerator As IEnumerator
 
         Try
             oEnumerator = GetEnumerator()
             While oEnumerator.MoveNext
-                oObject = oEnumerator.Current
-                array(index) = oObject
+                array(index) = oEnumerator.Current
                 index += 1
             End While
         Finally
