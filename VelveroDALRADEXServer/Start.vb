@@ -213,8 +213,7 @@ Module Start
                 arrJobs.RemoveAll(Function(oJob) arrDue.Contains(oJob))
             End SyncLock
             For Each oJob As ISchedulerJob In arrDue
-                Dim oExecute As ISchedulerJob = oJob
-                oJob.Client.ExecuteJob(oExecute)
+                oJob.Client.ExecuteJob(oJob)
             Next
         Loop
     End Sub

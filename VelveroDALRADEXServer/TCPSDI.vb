@@ -218,7 +218,6 @@ Implements IServer, IStatProvider, ISettingsProvider, ISettings
     Return DALRADEXResponse.Status_OK
    End If
 
-   oBA = New ByteArray
    lConnectionStartTime = Now.Ticks \ 10000
    ' ResponseTimeout is in milliseconds, from ticks \ 10000. A keep-alive packet restarts the
    ' window, so a peer that keeps sending them extends the wait.
@@ -301,7 +300,6 @@ Implements IServer, IStatProvider, ISettingsProvider, ISettings
    ' Command may have taken the bytes and freed the client between the two tests above.
    If oTCP.ReceiveBufferLen = 0 Then oTCP.ReadySet() : Exit Sub
 
-   oBA = New ByteArray
    oBA = ReceivePacket(oTCP)
    If oBA Is Nothing Then
     oTCP.ReadySet()

@@ -93,7 +93,7 @@ Friend Class Tunnel
 
     Public Function Command(ByVal lConnectionID As Long, ByVal iApplicationID As Integer, ByRef oCommand As DALRADEXInterface.IMTMSCommand, Optional ByVal bReceiveReply As Boolean = True) As DALRADEXInterface.IMTMSResponse
         Try
-            Dim oUDPCommand As ManCommand
+            Dim oPacket As ManCommand
             Dim oPool As CommandPool
             If iApplicationID = -1 Then
                 If oClient.Send(ClientLinkControl) Then
@@ -103,14 +103,14 @@ Friend Class Tunnel
                 End If
             End If
 
-            oUDPCommand = New ManCommand
+            oPacket = New ManCommand
 
 
             If iApplicationID = 10008 Then
-                oUDPCommand.PacketSet(oCommand.Data)
-                oUDPCommand.ACUFrame = False
+                oPacket.PacketSet(oCommand.Data)
+                oPacket.ACUFrame = False
             Else
-                With oUDPCommand
+                With oPacket
                     .ACUFrame = False
                     .ApplicationType = iApplicationID
                     .Command = oCommand.Command
@@ -120,21 +120,21 @@ Friend Class Tunnel
 
 
             If Not bReceiveReply Then
-                oUDPCommand.PacketType = ManCommand.ePacketType.TunnelNoReply
-                If oClient.Send(oUDPCommand.PacketGet()) Then
+                oPacket.PacketType = ManCommand.ePacketType.TunnelNoReply
+                If oClient.Send(oPacket.PacketGet()) Then
                     Return DALRADEXInterface.DALRADEXResponse.Status_OK
                 Else
                     Return DALRADEXInterface.DALRADEXResponse.Status_FAILED
                 End If
             End If
 
-            oUDPCommand.PacketType = ManCommand.ePacketType.Tunnel
+            oPacket.PacketType = ManCommand.ePacketType.Tunnel
 
-            oPool = New CommandPool(oUDPCommand.CommandNumber, False)
+            oPool = New CommandPool(oPacket.CommandNumber, False)
 
             arrCommandPool.Add(oPool)
 
-            If Not oClient.Send(oUDPCommand.PacketGet()) Then
+            If Not oClient.Send(oPacket.PacketGet()) Then
                 arrCommandPool.Remove(oPool)
                 Return DALRADEXInterface.DALRADEXResponse.Status_FAILED
             End If
