@@ -92,7 +92,7 @@ Public Class Baxi
     Public Event CommandConnectionNoResponse(ByVal lConnectionID As Long, ByVal iApplicationID As Integer, ByVal oCommand As DALRADEXInterface.IMTMSCommand) Implements DALRADEXInterface.IApplication.CommandConnectionNoResponse
     Public Event ScheduleJob(ByRef oJob As Velvero.DALRADEXInterface.ISchedulerJob) Implements DALRADEXInterface.ISchedulerClient.ScheduleJob
     Public Event CommandConnection(ByVal lConnectionID As Long, ByVal iApplicationID As Integer, ByRef oCommand As DALRADEXInterface.IMTMSCommand, ByRef oResponse As DALRADEXInterface.IMTMSResponse) Implements DALRADEXInterface.IApplication.CommandConnection
-    Public Event CommandRedirect(ByVal lApplicationIDFrom As Integer, ByVal lApplicationIDTo As Integer, ByVal lConnectionID As Long, ByRef oCommand As DALRADEXInterface.IMTMSCommand, ByRef oResponse As DALRADEXInterface.IMTMSResponse) Implements DALRADEXInterface.IApplication.CommandRedirect
+    Public Event CommandRedirect(ByVal iTargetApplicationID As Integer, ByVal iSourceApplicationID As Integer, ByVal lConnectionID As Long, ByRef oCommand As DALRADEXInterface.IMTMSCommand, ByRef oResponse As DALRADEXInterface.IMTMSResponse) Implements DALRADEXInterface.IApplication.CommandRedirect
 #End Region
 
 #Region "Enumerations"

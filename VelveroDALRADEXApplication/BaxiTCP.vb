@@ -30,8 +30,8 @@ Public Class BaxiTCP
 #End Region
 
 #Region " Events "
-    Public Event CommandConnection(ByVal ConnectionID As Int64, ByVal Command As Int32, ByRef CmdData As IMTMSCommand, ByRef CmdResponse As IMTMSResponse) Implements IApplication.CommandConnection
-    Public Event CommandConnectionNoResponse(ByVal ConnectionID As Long, ByVal Command As Int32, ByVal CmdData As IMTMSCommand) Implements IApplication.CommandConnectionNoResponse
+    Public Event CommandConnection(ByVal ConnectionID As Int64, ByVal ApplicationID As Int32, ByRef CmdData As IMTMSCommand, ByRef CmdResponse As IMTMSResponse) Implements IApplication.CommandConnection
+    Public Event CommandConnectionNoResponse(ByVal ConnectionID As Long, ByVal ApplicationID As Int32, ByVal CmdData As IMTMSCommand) Implements IApplication.CommandConnectionNoResponse
     Public Event CommandRedirect(ByVal ApplicationID As Int32, ByVal AppIDSource As Int32, ByVal ConnectionID As Int64, ByRef CmdData As IMTMSCommand, ByRef CmdResponse As IMTMSResponse) Implements IApplication.CommandRedirect
 #End Region
 

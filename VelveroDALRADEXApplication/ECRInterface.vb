@@ -15,7 +15,7 @@ Public Class ECRInterface
 
     Public Event ScheduleJob(ByRef oJob As ISchedulerJob) Implements ISchedulerClient.ScheduleJob
     Public Event CommandConnection(ByVal lConnectionID As Long, ByVal iApplicationID As Integer, ByRef oCommand As IMTMSCommand, ByRef oRsp As IMTMSResponse) Implements IApplication.CommandConnection
-    Public Event CommandRedirect(ByVal iAppID As Integer, ByVal iAppInst As Integer, ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand, ByRef oRsp As IMTMSResponse) Implements IApplication.CommandRedirect
+    Public Event CommandRedirect(ByVal iTargetApplicationID As Integer, ByVal iSourceApplicationID As Integer, ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand, ByRef oRsp As IMTMSResponse) Implements IApplication.CommandRedirect
     Public Event CommandConnectionNoResponse(ByVal lConnectionID As Long, ByVal iApplicationID As Integer, ByVal oCommand As IMTMSCommand) Implements IApplication.CommandConnectionNoResponse
 
     Private Const iDefaultApplicationID As Integer = 20900
