@@ -372,7 +372,7 @@ Public Class Baxi
             Dim command As DALRADEXCommand = New DALRADEXCommand(ManCommand.ePacketType.DialogSelectList)
             command.Data = GeneralConvert.String2Bytes(sResponse)
             'Send selection to dialog
-            RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, CLng(0), command, oResponse)
+            RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, command, oResponse)
             If oResponse.Status <> DALRADEXInterface.DALRADEXStatus.Status_OK Then
                 Log.Write("GetConfirm: User request failed")
                 GetConfirm = False
@@ -404,7 +404,7 @@ Public Class Baxi
             Dim command As DALRADEXCommand = New DALRADEXCommand(ManCommand.ePacketType.DialogInput)
             command.Data = GeneralConvert.String2Bytes(sResponse)
             'Send selection to dialog
-            RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, CLng(0), command, oResponse)
+            RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, command, oResponse)
             If oResponse.Status <> DALRADEXInterface.DALRADEXStatus.Status_OK Then
                 Log.Write("GetInputString: User request failed")
                 GetInputString = inputString.InputError
@@ -1377,7 +1377,7 @@ Public Class Baxi
             Dim oResponse As IMTMSResponse
             Dim command As DALRADEXCommand = New DALRADEXCommand(ManCommand.ePacketType.DALRADEX_MAN_PROMPTSETDATA)
             command.Data = GeneralConvert.String2Bytes(sResponse)
-            RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, CLng(0), command, oResponse)
+            RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, command, oResponse)
             'Evaluate the response from the enduser
             If oResponse.Status <> DALRADEXInterface.DALRADEXStatus.Status_OK Then Log.Write("SetDisplayText: User request failed")
         Catch
@@ -1544,7 +1544,7 @@ Public Class Baxi
                     oStats.ConnectFailed = oStats.ConnectFailed + 1
                     Log.Write("Unable to connect " & Setting.ServerIP & ":" & CStr(Setting.ServerPort))
                     oResponse.Append(ErrorCommandFromECRToITUFrameHeader) 'I1520000000
-                    oResponse.Append(GeneralConvert.Hex2Bytes(CStr(30)))
+                    oResponse.Append(GeneralConvert.Hex2Bytes("30"))
                     Return True
                 End If
             End If
@@ -1737,7 +1737,7 @@ Public Class Baxi
     Private Function GetDeviceAttrByEnum(ByVal eMsg As eDeviceAttributes) As String
         Try
             Dim devAttr As DevAttr = GetDevAttrByID(eMsg)
-            If devAttr Is Nothing Then Return CType(eMsg, eDeviceAttributes).ToString
+            If devAttr Is Nothing Then Return eMsg.ToString
             Return devAttr.Value
         Catch
             Log.AppError("GetDeviceAttrByEnum")
@@ -1749,7 +1749,7 @@ Public Class Baxi
             Dim msg As Message = GetMessageByID(eMsg)
             ' Without Language.xml, or an entry for the ID, the enum name such as "Yes" is
             ' shown.
-            If msg Is Nothing Then Return CType(eMsg, eMessages).ToString
+            If msg Is Nothing Then Return eMsg.ToString
             Return msg.Value
         Catch
             Log.AppError("GetTextByEnum")
@@ -1790,8 +1790,8 @@ Public Class Baxi
             If oTagsFromECR.ReadTAG(sTAG, sBytes) Then
                 If bNullTerminated Then
                     Dim bytearr() As Byte = {0}
-                    sBytes = GeneralConvert.BytesCut(sBytes, GeneralConvert.BytesFind(CType(sBytes, Byte()), CType(bytearr, Byte())))
-                    If sBytes Is Nothing OrElse (CType(sBytes, Byte())).Length < 1 Then Return False
+                    sBytes = GeneralConvert.BytesCut(sBytes, GeneralConvert.BytesFind(sBytes, bytearr))
+                    If sBytes Is Nothing OrElse sBytes.Length < 1 Then Return False
                     Return True
                 Else
                     Return True
@@ -1881,7 +1881,7 @@ Public Class Baxi
                         ' A failed SendReceive is still answered to the ITU, with an error
                         ' frame built here.
                         Response.Append(ErrorCommandFromECRToITUFrameHeader) 'I1520000000
-                        Response.Append(GeneralConvert.Hex2Bytes(CStr(32)))
+                        Response.Append(GeneralConvert.Hex2Bytes("32"))
                         If Not bLocalMode AndAlso HostConnectionSequenceNumber = SequenceNumber Then SendHostDataToITU(Response)
                     End If
                     ' The pending request is cleared only after the exchange, whether it
@@ -1913,7 +1913,7 @@ Public Class Baxi
         ''' Milliseconds. WaitLocalmode stops 2000 ms short of this value.
         ''' </summary>
         Protected Friend WaitDialogTimeout As Integer = 60000
-        Protected Friend GuiAppId As Integer = "20910"
+        Protected Friend GuiAppId As Integer = 20910
         Protected Friend Language As String = "en"
         Protected Friend RemoveBlankReceiptLines As Boolean = True
         Protected Friend TerminalCountryCode As Integer = 578

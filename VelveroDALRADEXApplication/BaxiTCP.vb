@@ -59,8 +59,8 @@ Public Class BaxiTCP
     ''' <summary>
     ''' Fixed reply used for the messages command 2 answers locally and for its failure status.
     ''' </summary>
-    Private ReadOnly StdResponse() As Byte = New Byte() {CType(0, Byte), CType(4, Byte), CType(91, Byte), CType(48, Byte), CType(48, Byte), CType(93, Byte)}
-    Private ReadOnly LocalMode() As Byte = New Byte() {CType(68, Byte), CType(33, Byte), CType(48, Byte)}
+    Private ReadOnly StdResponse() As Byte = New Byte() {0, 4, 91, 48, 48, 93}
+    Private ReadOnly LocalMode() As Byte = New Byte() {68, 33, 48}
 
     Private AdmCmd As ByteArray 'For SDI ADM ready command
     Private dLastConnectionListDateTime As Date
@@ -99,25 +99,25 @@ Public Class BaxiTCP
                     Dim aCmd As New ByteArray(oCommand.Data)
 
                     Select Case aCmd.ValueByte(0)
-                        Case CType(97, Byte) 'a
+                        Case 97 'a
                             'This means Check if terminal online oa no transaction going
                             Return Status_OK
-                        Case CType(81, Byte) 'Q
+                        Case 81 'Q
                             bTransferAmount = True
                             bAdminCmd = False
-                        Case CType(83, Byte) 'S
+                        Case 83 'S
                             ' When bytes 25 and 26 match either pair, the command is not sent
                             ' now. It is kept in AdmCmd and sent by the identification thread
                             ' to every connection, and OK is returned at once.
-                            If (aCmd.ValueByte(25) = CType(49, Byte) AndAlso aCmd.ValueByte(26) = CType(49, Byte)) _
-                                Or (aCmd.ValueByte(25) = CType(49, Byte) AndAlso aCmd.ValueByte(26) = CType(48, Byte)) Then
+                            If (aCmd.ValueByte(25) = 49 AndAlso aCmd.ValueByte(26) = 49) _
+                                Or (aCmd.ValueByte(25) = 49 AndAlso aCmd.ValueByte(26) = 48) Then
                                 bAdmReady = True
                                 AdmCmd = aCmd
                                 oConnectionList.Set()
                                 Return Status_OK
                             End If
                             bAdminCmd = True
-                        Case CType(73, Byte) 'I
+                        Case 73 'I
                             bAdminCmd = True
                         ' Unknown flags are forwarded like a transaction, including the
                         ' selection dialog.
@@ -199,12 +199,12 @@ Public Class BaxiTCP
                     Dim aCmd As New ByteArray(oCommand.Data)
                     Dim bCmd As Byte = aCmd.ValueByte(0)
                     Dim bKeepAlive As Boolean = False
-                    If bCmd = CType(68, Byte) Then 'D 
+                    If bCmd = 68 Then 'D 
                         ' A D message with matching bytes 1 and 2, on a connection whose
                         ' terminal was just identified, is answered locally with StdResponse
                         ' and not forwarded. Clearing the flag limits this to once per
                         ' identification.
-                        If aCmd.ValueByte(1) = CType(32, Byte) AndAlso aCmd.ValueByte(2) = CType(48, Byte) Then
+                        If aCmd.ValueByte(1) = 32 AndAlso aCmd.ValueByte(2) = 48 Then
                             Dim oTerminal As Terminal = GetTerminalByConnection(lConnectionID)
                             If Not oTerminal Is Nothing Then
                                 If oTerminal.DeviceAttribute Then
@@ -217,7 +217,7 @@ Public Class BaxiTCP
                         ' thread from its transfer wait.
                         bKeepAlive = True
                         bTransferAmount = False
-                    ElseIf bCmd = CType(98, Byte) Then 'b
+                    ElseIf bCmd = 98 Then 'b
                         ' Answered locally and never forwarded.
                         Return New DALRADEXResponse(0, StdResponse)
                     End If
@@ -700,7 +700,7 @@ Public Class BaxiTCP
                         If Not dev.Attributes("type") Is Nothing Then
                             ' Once four length fields have been counted in the current group,
                             ' this typed field's value is replaced by MTMSID.
-                            If iTotalCount = CType(4, Byte) Then newDevAtr.Value = CStr(Setting.MTMSID)
+                            If iTotalCount = 4 Then newDevAtr.Value = CStr(Setting.MTMSID)
                             Dim sType As String = dev.Attributes("type").Value
                             If sType.ToLower = "binary" Then
                                 Dim sTemp As String = newDevAtr.Value
@@ -726,7 +726,7 @@ Public Class BaxiTCP
                                 ' Example: lengths 4, 8, 8, 7, 7 with values of 4, 6, 8, 7 and
                                 ' 5 characters give a shortfall of 4, so the fifth value ends
                                 ' with ';' and four spaces.
-                                If iTotalCount = CType(5, Byte) Then
+                                If iTotalCount = 5 Then
                                     iTotalCount = 0
                                     If iTotalLen > 0 Then newDevAtr.Value = newDevAtr.Value.PadRight(newDevAtr.Value.Length + (iTotalLen))
                                 End If
@@ -973,7 +973,7 @@ Public Class BaxiTCP
 
     Private Function GetDeviceAttrByEnum(ByVal eMsg As eDeviceAttributes) As String
         Try
-            Dim DevAtr As DevAttr = GetDevAttrByID(CType(eMsg, Integer))
+            Dim DevAtr As DevAttr = GetDevAttrByID(eMsg)
             If DevAtr Is Nothing Then Return eMsg.ToString 'Default to enum as text
             Return DevAtr.Value
         Catch
@@ -1006,7 +1006,7 @@ Public Class BaxiTCP
 
     Private Function GetTextByEnum(ByVal eMsg As eMessages) As String
         Try
-            Dim Msg As Message = GetMessageByID(CType(eMsg, Int32))
+            Dim Msg As Message = GetMessageByID(eMsg)
             If Msg Is Nothing Then Return eMsg.ToString 'Default to enum as text
             Return Msg.Value
         Catch

@@ -601,7 +601,7 @@ Public Class ECRInterface
                     'EndOfDayTime is randomized with 1..5 min. This is done because there should be different time for every POS EFT terminal
                     'which is installed in POS system. If all of them have exact same time settings, All terminal starts at same time which may cause load jams
                     'If randimized reading is not possible, leave to original
-                    Dim sTmp As String = CType(Setting, SettingPrivate).EndOfDayTime
+                    Dim sTmp As String = Setting.EndOfDayTime
                     Try
                         ' Expects "hh:mm". The hour comes from before the colon, and sTmp must
                         ' then hold only the minutes: "22:30" gives 22 and 30.
@@ -640,7 +640,7 @@ Public Class ECRInterface
     Private Function ISettings_ReadXML(ByRef oNodeSettings As Xml.XmlNode) As Boolean Implements ISettings.ReadXML
         ' Passes Me, so every XML setting goes through ISettings_Write with its special cases:
         ' INST_ entries, end-of-day time and poll delay.
-        Return SettingBase.ReadXMLTo(oNodeSettings, CType(Me, ISettings))
+        Return SettingBase.ReadXMLTo(oNodeSettings, Me)
     End Function
 
 #End Region
@@ -1056,10 +1056,10 @@ Public Class ECRInterface
                     ' numeric comparisons on this value below never see text.
                     ' HandleDoubleCheck reads bRetry, which ReadSentTags sets, so those two
                     ' calls cannot be swapped.
-                    Dim TrType As Object = oEftCmd.GetAttributeValue("PosData", "TransactionCode")
+                    Dim TrType As String = oEftCmd.GetAttributeValue("PosData", "TransactionCode")
 
                     'Handle double transaction check
-                    If Not HandleDoubleCheck(CType(TrType, String), oEftCmd) Then Return ReturnFromError(eMessages.DoubleCheck, oXmlRsp)
+                    If Not HandleDoubleCheck(TrType, oEftCmd) Then Return ReturnFromError(eMessages.DoubleCheck, oXmlRsp)
 
                     ' When MobileInfra is on, ReadSentTags has already checked that PosId is
                     ' numeric. The tunnel is registered before the receipt is opened.
@@ -1203,7 +1203,7 @@ Public Class ECRInterface
                             ' A failed dialog request fills the response from the still empty
                             ' received tags and skips the payment.
                             Log.Write("Timeout in Loyalty/Card payment Select")
-                            ReadReceivedTags(oXmlRsp, False, False, True, CStr(TrType))
+                            ReadReceivedTags(oXmlRsp, False, False, True, TrType)
                             ReceiptClose(False)
                             Exit Select
                         ElseIf LoyalChoose = 0 Then
@@ -1241,7 +1241,7 @@ Public Class ECRInterface
                     ' Both flags are ByRef outputs that ReadReceivedTags fills.
                     Dim bCheckPerson As Boolean = False
 
-                    ReadReceivedTags(oXmlRsp, bSignature, bCheckPerson, False, CStr(TrType))
+                    ReadReceivedTags(oXmlRsp, bSignature, bCheckPerson, False, TrType)
 
                     ' Only these dialogs are optional. EnableSignature and EnableCheckPerson
                     ' in the response are set by ReadReceivedTags either way.
@@ -3115,9 +3115,9 @@ Public Class ECRInterface
                     'Set Card expirating time
                     oMsg.SetAttributeValue("EftData", "CardValid", "")
                     ' Only the first four hex digits of the expiry tag are reported.
-                    Dim sTmpHex As Object = GetReceivedTag_Hex(eTag2Str(eTag.CardValid))
+                    Dim sTmpHex As String = GetReceivedTag_Hex(eTag2Str(eTag.CardValid))
                     If sTmpHex <> "" Then
-                        oMsg.SetAttributeValue("EftData", "CardValid", Left(CType(sTmpHex, String), 4))
+                        oMsg.SetAttributeValue("EftData", "CardValid", Left(sTmpHex, 4))
                     End If
 
                     oMsg.SetAttributeValue("EftData", "AID_Version", "-")
@@ -3160,7 +3160,7 @@ Public Class ECRInterface
                     Dim sTrData As String = GetReceivedTag_Hex(eTag2Str(eTag.TransactionData))
 
                     'Set Flag indicating can this session be retried
-                    Dim sFinancialStatus As Object = GetReceivedTag_Hex(eTag2Str(eTag.FinancialStatus))
+                    Dim sFinancialStatus As String = GetReceivedTag_Hex(eTag2Str(eTag.FinancialStatus))
 
                     If Not sTrCode = "10" Then
                         'Archive id
@@ -3752,7 +3752,7 @@ Public Class ECRInterface
 
             sData = GetReceivedTag_Hex(eTag2Str(eTag.ArchiveID))
 
-            If Not sData = "" Then oStr.Append(AddReceiptText(GetTextByEnum(eMessages.Reference), CType(sData, String), bCustomer) & vbCrLf)
+            If Not sData = "" Then oStr.Append(AddReceiptText(GetTextByEnum(eMessages.Reference), sData, bCustomer) & vbCrLf)
 
             ' The authorisation line is printed only when the online indicator is "D".
             If sSignMethod = "D" Then

@@ -167,7 +167,7 @@ Partial Public Class Tunnel
     ' Does: 
     ' --------------------------------------------------------------
     Private Function ReadXML(ByRef oNodeSettings As XmlNode) As Boolean Implements ISettings.ReadXML
-        Return SettingBase.ReadXMLTo(oNodeSettings, CType(Me, ISettings))
+        Return SettingBase.ReadXMLTo(oNodeSettings, Me)
     End Function
 
 
@@ -211,7 +211,7 @@ Partial Public Class Tunnel
     ' --------------------------------------------------------------
     ReadOnly Property Settings() As ISettings Implements ISettingsProvider.Settings
         Get
-            Return CType(Me, ISettings)
+            Return Me
         End Get
     End Property
 
