@@ -595,8 +595,7 @@ Public Class Baxi
                     If Not SendAdminReady() Then Return DALRADEXResponse.Status_FAILED
                     Return DALRADEXResponse.Status_OK
                 Case 6001 'Host message to ITU, unpack data message
-                    Dim oHostMessage As DALRADEXCommand = New DALRADEXCommand(1, oCommand.Data)
-                    Return Unpack_Baxi_Message(oHostMessage.Data)
+                    Return Unpack_Baxi_Message(oCommand.Data)
                 ' LinkControl gave up on an ITU in local mode. bLocalMode releases any
                 ' WaitLocalmode, and bTransactionCancelled makes the purchase path fail
                 ' instead of returning partial data.
@@ -1059,7 +1058,7 @@ Public Class Baxi
                                 Log.Write("Date & Time: " & sSession)
                             End If
                         Case "3032", "3033"
-                            If Setting.WriteReportDataToTrace Then Handle_Report_Data(New ByteArray(oData.ValueBytes(iPos2, oData.Len - iPos2)).Array)
+                            If Setting.WriteReportDataToTrace Then Handle_Report_Data(oData.ValueBytes(iPos2, oData.Len - iPos2))
                         Case Else
                             Log.Write("Unknown iCode:" & sMsgCode)
                     End Select
@@ -1526,11 +1525,8 @@ Public Class Baxi
     ''' </summary>
     Private Function SendReceive(ByVal oDatain() As Byte, ByRef oResponse As ByteArray) As Boolean
         Try
-            Dim dt As Date
             Dim i As Int16
             Dim arrTMP() As Byte
-            Dim oDatainclLength As ByteArray
-            oDatainclLength = New ByteArray(oDatain)
 
             If oTCP Is Nothing Then
                 oTCP = New TCPTools.TCPClient
@@ -1549,11 +1545,10 @@ Public Class Baxi
                 End If
             End If
             oStats.SendRequest = oStats.SendRequest + 1
-            dt = System.DateTime.Now
             ' Discards leftover bytes from an earlier exchange so they are not read as this
             ' reply's length.
             If oTCP.ReceiveBufferLen > 0 Then oTCP.Receive() 'Clear input buffer of left over data
-            If oTCP.Send(oDatainclLength.ArrayGet) <> True Then
+            If oTCP.Send(oDatain) <> True Then
                 oStats.SendRequestFailed = oStats.SendRequestFailed + 1
                 Log.Write("Failed to send message.")
                 Return False
@@ -1636,11 +1631,9 @@ Public Class Baxi
                             If lineCount = 4 Then dev.Value = Setting.MTMSID
                             Dim value As String = oNode.Attributes.ItemOf("type").Value
                             If value.ToLower() = "binary" Then
-                                Dim val As String = dev.Value
                                 ' A "binary" value is parsed as base 2 into one character; for
                                 ' example "00110001" gives 49, which is '1'.
-                                Dim Val2 As Byte = Convert.ToByte(val, 2)
-                                dev.Value = Convert.ToChar(Val2)
+                                dev.Value = Convert.ToChar(Convert.ToByte(dev.Value, 2))
                             End If
                             If Not oNode.Attributes.ItemOf("length") Is Nothing Then
                                 value = oNode.Attributes.ItemOf("length").Value

@@ -703,12 +703,10 @@ Public Class BaxiTCP
                             If iTotalCount = 4 Then newDevAtr.Value = CStr(Setting.MTMSID)
                             Dim sType As String = dev.Attributes("type").Value
                             If sType.ToLower = "binary" Then
-                                Dim sTemp As String = newDevAtr.Value
                                 ' A binary value is base-2 text for one byte, e.g. 00000101
                                 ' becomes the character with code 5. More than eight digits
                                 ' throws.
-                                Dim bTemp As Byte = Convert.ToByte(sTemp, 2)
-                                newDevAtr.Value = Convert.ToChar(bTemp)
+                                newDevAtr.Value = Convert.ToChar(Convert.ToByte(newDevAtr.Value, 2))
                             End If
                             If Not dev.Attributes("length") Is Nothing Then
                                 Dim sLength As String = dev.Attributes("length").Value

@@ -2671,9 +2671,8 @@ Public Class ECRInterface
             ' CommandFailed. The text still describes the original error.
             If Setting.UseSpecifiedReturnCodeToPos AndAlso Not (eMessage = eMessages.DoubleCheck OrElse eMessage = eMessages.Interrupted _
                                                                 OrElse eMessage = eMessages.WaitEventTimeOut OrElse eMessage = eMessages.DALRADEXRestart) Then
-                Dim faildecode As eMessages = eMessages.CommandFailed
-                oResp.AddResponseStatus(CType(faildecode, String), GetTextByEnum(eMessage))
-                Log.Write("ErrorCode returned to POS changed to: " & CType(faildecode, String) & " : " & faildecode.ToString())
+                oResp.AddResponseStatus(CType(eMessages.CommandFailed, String), GetTextByEnum(eMessage))
+                Log.Write("ErrorCode returned to POS changed to: " & CType(eMessages.CommandFailed, String) & " : " & eMessages.CommandFailed.ToString())
             Else
                 oResp.AddResponseStatus((CType(eMessage, String)), GetTextByEnum(eMessage))
             End If
