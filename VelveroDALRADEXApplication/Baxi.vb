@@ -470,7 +470,7 @@ Public Class Baxi
                 manualAuthCode = ""
             Else 'Missing authcode but mandatory 
                 ' Repeats the prompt until something other than InputMissing comes back.
-                result = 2
+                result = inputString.InputMissing
                 While result = inputString.InputMissing
                     result = GetInputString(GetTextByEnum(eMessages.AuthorizationCodeMissing), authCode, authCodeLen)
                 End While
@@ -545,11 +545,9 @@ Public Class Baxi
                                     oTagsToECR.MessageGet(arrData)
                                     'Return data from TLV field
                                     Return ReturnManCommandOK(arrData)
-                                ' 0, 2, 5 and the three enum members are Purchase,
-                                ' ReversalPreAuth, Refund, PreAuthorization, SaleCompletion
-                                ' and IncrementalPreAuth. All of them pass through the
-                                ' force-offline check and Transfer_Amount.
-                                Case 0, 2, 5, eGenClientTransactionTypes.PreAuthorization, eGenClientTransactionTypes.SaleCompletion, eGenClientTransactionTypes.IncrementalPreAuth 'Sale, pre-auth, Top-up auth
+                                ' All of them pass through the force-offline check and
+                                ' Transfer_Amount.
+                                Case eGenClientTransactionTypes.Purchase, eGenClientTransactionTypes.ReversalPreAuth, eGenClientTransactionTypes.Refund, eGenClientTransactionTypes.PreAuthorization, eGenClientTransactionTypes.SaleCompletion, eGenClientTransactionTypes.IncrementalPreAuth 'Sale, pre-auth, Top-up auth
                                     ' False means the operator declined or cancelled the
                                     ' force-offline dialog. The ECR then gets OK with no data
                                     ' and nothing is sent to the ITU.
@@ -904,7 +902,7 @@ Public Class Baxi
             If sTrType = "A" OrElse sTrType = "B" OrElse sTrType = "C" OrElse sTrType = "1" OrElse sTrType = "@" Then
                 '<X> <3x char data ending with <Y> and ended with Y on the last chunk if spanning over several packets> <0x1C>
                 'FormField terminated with 0x1C
-                Dim prefix As Char = Chr(1 * 28)
+                Dim prefix As Char = Chr(&H1C)
                 ' Types that carry form fields get three &H1C separators. ForceOffline then
                 ' adds the manual auth code closed by &H1C; the other types add a fourth &H1C
                 ' followed by the token data from the ECR.

@@ -414,7 +414,7 @@ Public Class ECRTCP
 		Get
 			Dim lID As Long = System.Threading.Interlocked.Increment(iLastConnectionID)
 
-			lID = lID Mod 2147483647
+			lID = lID Mod Integer.MaxValue
 			lID += 1
 			Return CInt(lID)
 		End Get

@@ -910,7 +910,7 @@ ReadFirst:
     ''' gives concurrent callers distinct values.
     ''' </summary>
     Private Function GetCommandNumber() As Integer
-        Return CInt(Interlocked.Increment(CommandNumberCounter) Mod 2147483647)
+        Return CInt(Interlocked.Increment(CommandNumberCounter) Mod Integer.MaxValue)
     End Function
     ''' <summary>
     ''' Message ids for frame headers run 1, 2, … 254, then 0, repeating every 255 calls, so an id
