@@ -895,29 +895,29 @@ Public Class Baxi
             ' The transfer frame is a fixed header, the one-character type code, then the
             ' amount.
             sTAG = "Q0000000000000000000000000" & sTrType & sAmount
-            Dim iITUdata As String = sTAG & "0           0           "
+            Dim sITUData As String = sTAG & "0           0           "
             'Check if filled in with HOST data
-            If Setting.UseHostData Then iITUdata = iITUdata & oTagsFromECR.ReadTAG_Integer(eTag2Str(eTag.ReceiptReference)) 'Host data
+            If Setting.UseHostData Then sITUData = sITUData & oTagsFromECR.ReadTAG_Integer(eTag2Str(eTag.ReceiptReference)) 'Host data
             'Write to ITU
             If sTrType = "A" OrElse sTrType = "B" OrElse sTrType = "C" OrElse sTrType = "1" OrElse sTrType = "@" Then
                 '<X> <3x char data ending with <Y> and ended with Y on the last chunk if spanning over several packets> <0x1C>
                 'FormField terminated with 0x1C
-                Dim prefix As Char = Chr(&H1C)
+                Dim separator As Char = Chr(&H1C)
                 ' Types that carry form fields get three &H1C separators. ForceOffline then
                 ' adds the manual auth code closed by &H1C; the other types add a fourth &H1C
                 ' followed by the token data from the ECR.
-                iITUdata = iITUdata & prefix & prefix & prefix
+                sITUData = sITUData & separator & separator & separator
                 If sTrType = "@" Then
-                    iITUdata = iITUdata & manualAuthCode & prefix ' End transmission with separator
+                    sITUData = sITUData & manualAuthCode & separator ' End transmission with separator
                 Else
-                    iITUdata = iITUdata & prefix
-                    iITUdata = iITUdata & sTagData
+                    sITUData = sITUData & separator
+                    sITUData = sITUData & sTagData
                 End If
             End If
             'Debug / Trace
-            If Setting.DebugMode Then Log.Write("Transfer_Amount (Hex):" & GeneralConvert.String2Hex(iITUdata))
+            If Setting.DebugMode Then Log.Write("Transfer_Amount (Hex):" & GeneralConvert.String2Hex(sITUData))
             oCommand.Command = 1
-            oCommand.Data = GeneralConvert.String2Bytes(iITUdata)
+            oCommand.Data = GeneralConvert.String2Bytes(sITUData)
             RaiseEvent CommandRedirect(Setting.BaxiLinkAppId, iDefaultApplicationID, 0, oCommand, oResponse)
             Return (oResponse.Status = DALRADEXInterface.DALRADEXStatus.Status_OK)
         Catch
@@ -951,14 +951,14 @@ Public Class Baxi
                     End Select
                     oData.ValueByte(iPos, True)
                     Dim bDisplayReceived As Integer = oData.ValueByte(iPos, True)
-                    Dim iCode As String = ""
-                    Dim iCode2 As String = ""
+                    Dim sCode As String = ""
+                    Dim sCode2 As String = ""
                     If bDisplayReceived = Asc("1") Then
-                        iCode = ReadToSeparator(sData, iPos, ";")
-                        iCode2 = ReadToSeparator(sData, iPos, ";")
+                        sCode = ReadToSeparator(sData, iPos, ";")
+                        sCode2 = ReadToSeparator(sData, iPos, ";")
                         ' Codes "1" and "1004" make the GUI send DeandCancel before the text
                         ' is shown.
-                        If iCode = "1" AndAlso iCode2 = "1004" Then
+                        If sCode = "1" AndAlso sCode2 = "1004" Then
                             oTMP = New DALRADEXInterface.DALRADEXCommand(ManCommand.ePacketType.DeandCancel)
                             RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, oTMP, oResp)
                             If oResp.Status <> DALRADEXInterface.DALRADEXStatus.Status_OK Then Log.Write("Deny cancellation failed")
@@ -1045,15 +1045,15 @@ Public Class Baxi
                             End If
                         Case "3031"
                             If Setting.WriteReportDataToTrace Then
-                                Dim sterminalid As String
                                 Dim sSite As String
                                 Dim sSession As String
-                                sterminalid = GeneralConvert.Bytes2String(oData.ValueBytes(iPos2, 6, True))
-                                Log.Write("Site: " & sterminalid)
-                                sSite = GeneralConvert.Bytes2String(oData.ValueBytes(iPos2, 3, True))
-                                Log.Write("Session: " & sSite)
-                                sSession = GeneralConvert.Bytes2String(oData.ValueBytes(iPos2, 14, True))
-                                Log.Write("Date & Time: " & sSession)
+                                Dim sDateTime As String
+                                sSite = GeneralConvert.Bytes2String(oData.ValueBytes(iPos2, 6, True))
+                                Log.Write("Site: " & sSite)
+                                sSession = GeneralConvert.Bytes2String(oData.ValueBytes(iPos2, 3, True))
+                                Log.Write("Session: " & sSession)
+                                sDateTime = GeneralConvert.Bytes2String(oData.ValueBytes(iPos2, 14, True))
+                                Log.Write("Date & Time: " & sDateTime)
                             End If
                         Case "3032", "3033"
                             If Setting.WriteReportDataToTrace Then Handle_Report_Data(oData.ValueBytes(iPos2, oData.Len - iPos2))
@@ -1123,16 +1123,16 @@ Public Class Baxi
                 If surchargeTotal > "" Then iLastAmount = iLastAmount + CInt(surchargeTotal)
                 'Determine whether force offline is enabled
                 iPos = 0
-                Dim eOK As Boolean = False
+                Dim bIssuerMatch As Boolean = False
                 ' ForceOfflineIssuerID is a list of decimal IDs, each ending in ';', as in
                 ' "50;". An entry of 0 matches every issuer, and an empty list matches none. A
                 ' non-numeric issuerId fails CDbl and the whole reply is treated as failed.
                 While iPos < Setting.ForceOfflineIssuerID.Length
                     Dim issuerParamValue As Integer = CInt(ReadToSeparator(Setting.ForceOfflineIssuerID, iPos, ";"))
-                    If CDbl(issuerId) = issuerParamValue OrElse issuerParamValue = 0 Then eOK = True
+                    If CDbl(issuerId) = issuerParamValue OrElse issuerParamValue = 0 Then bIssuerMatch = True
                 End While
                 'If issuer ID corresponds AND Terminal status is ONLINE AND Display text contains Z3 -> Offer option to force offline transaction
-                If eOK AndAlso accStatus = "03" AndAlso displayText.IndexOf("Z3") > -1 Then
+                If bIssuerMatch AndAlso accStatus = "03" AndAlso displayText.IndexOf("Z3") > -1 Then
                     forceOfflineEnabled = True
                     lastTransactionAmount = oTagsFromECR.ReadTAG_Integer(eTag2Str(eTag.AmountAuthorized))
                     lastReceiptNumber = oTagsFromECR.ReadTAG_Integer(eTag2Str(eTag.ReceiptReference))
@@ -1593,7 +1593,7 @@ Public Class Baxi
     End Function
     Private Function LoadDeviceAttribute(ByRef sXML As String) As SafeCollection
         Try
-            Dim arrMessages As New SafeCollection
+            Dim arrAttributes As New SafeCollection
             Dim oDoc As Xml.XmlDocument
             Try
                 ' Drops any characters before the first '<' so LoadXml accepts the text. Text
@@ -1655,15 +1655,15 @@ Public Class Baxi
                                 End If
                             End If
                         End If
-                        arrMessages.Add(dev)
+                        arrAttributes.Add(dev)
                     Case Else
                         Log.Write("LoadScript: Unknown node " & oNode.Name)
                 End Select
             Next
 
-            If arrMessages.Count > 0 Then
+            If arrAttributes.Count > 0 Then
                 Log.Write("DeviceAttributes file loaded OK")
-                Return arrMessages
+                Return arrAttributes
             End If
             Log.Write("No messages in DeviceAttributes xml")
             Return Nothing
@@ -1829,22 +1829,22 @@ Public Class Baxi
         'Return original tag nomanclature available in caller documents
         'Convert special Tagcode to Tag
         Try
-            Dim bl As Integer
-            Dim br As Integer = 0
+            Dim i As Integer
+            Dim iLast As Integer = 0
             ' The tag width comes from the value: up to &HFF gives 1 byte, up to &HFFFF gives
             ' 2, up to &HFFFFFF gives 3, and anything larger gives 4. The bytes are written
             ' most significant first, so &H9F9901 becomes {&H9F, &H99, &H01}, which eTag2Str
             ' renders as "9F9901". A negative value fails in CByte and returns Nothing.
             If iTag > &HFFFFFF Then
-                br = 3
+                iLast = 3
             ElseIf iTag > &HFFFF Then
-                br = 2
+                iLast = 2
             ElseIf iTag > &HFF Then
-                br = 1
+                iLast = 1
             End If
-            Dim arrTMP(br) As Byte
-            For bl = arrTMP.GetUpperBound(0) To 0 Step -1
-                arrTMP(bl) = CByte(iTag Mod 256)
+            Dim arrTMP(iLast) As Byte
+            For i = arrTMP.GetUpperBound(0) To 0 Step -1
+                arrTMP(i) = CByte(iTag Mod 256)
                 iTag = iTag \ 256
             Next
             Return arrTMP

@@ -317,7 +317,7 @@ Implements IApplication, IStatProvider, ISettingsProvider, ISettings
         Log.Write("Thread worker killed")
     End Sub
     Private Sub oPedRS_Received(ByRef oSender As RSTools.RSClient, ByVal iReceived As Integer)
-        Dim r As IMTMSResponse
+        Dim oResponse As IMTMSResponse
         Try
             ' Test Overflow
             If bLineBusy Then
@@ -365,18 +365,18 @@ Implements IApplication, IStatProvider, ISettingsProvider, ISettings
                                 End If
 
                                 If Setting.BaxiAppId > 0 Then
-                                    Dim oC As New DALRADEXCommand(Setting.BaxiEventCommand, oReturn)
+                                    Dim oCommand As New DALRADEXCommand(Setting.BaxiEventCommand, oReturn)
                                     ' Forwards the payload to the application whose ID was stored
                                     ' through the terminalconnection setting, with
                                     ' BaxiEventCommand as the command number.
-                                    RaiseEvent CommandRedirect(Setting.BaxiAppId, iDefaultApplicationID, 0, oC, r)
-                                    If r.Status = 0 Then
+                                    RaiseEvent CommandRedirect(Setting.BaxiAppId, iDefaultApplicationID, 0, oCommand, oResponse)
+                                    If oResponse.Status = 0 Then
                                         ' Status 0 marks the line busy, so Command cannot send
                                         ' until the terminal ACKs this reply or ACKTimeout passes.
                                         lLineBusyStartTime = FastDate.Now.Ticks \ 10000
                                         bLineBusy = True
-                                        If r.Data IsNot Nothing AndAlso r.Data.Length > 0 Then
-                                            oSender.Send(WritePacket(r.Data))
+                                        If oResponse.Data IsNot Nothing AndAlso oResponse.Data.Length > 0 Then
+                                            oSender.Send(WritePacket(oResponse.Data))
                                         End If
                                         ' Any further buffered bytes are left for the next call
                                         ' from the worker.

@@ -154,13 +154,13 @@ Public Class BaxiTCP
                         If Not GetConfirmMultiple(Setting.GuiAppId, GetTextByEnum(eMessages.SelectTerminal), iCount, arrString, sMatchConnection) Then Return Status_FAILED
                     End If
 
-                    Dim DALRADEXCommand As New DALRADEXCommand
+                    Dim oTerminalCommand As New DALRADEXCommand
                     ' Sent as a two-byte length followed by the payload, so the length must
                     ' fit in two bytes. For example, a 30-byte command gives a 32-byte buffer.
                     Dim buffRequest As New UnsafeBufferAllocatedDynamic(aCmd.Len + 2)
                     buffRequest.Write(GeneralConvert.Short2Bytes(aCmd.Len))
                     buffRequest.Write(aCmd.Array)
-                    DALRADEXCommand.Data = buffRequest.Peek
+                    oTerminalCommand.Data = buffRequest.Peek
 
                     Dim oCmdResponse As IMTMSResponse = Nothing
                     Dim lSecConnectionID As Int64 = 0
@@ -184,7 +184,7 @@ Public Class BaxiTCP
                     ' If no handler fills oCmdResponse it stays Nothing, reading Status
                     ' throws, and the Catch below returns Status_FAILED. The same holds for
                     ' every RaiseEvent with a ByRef response in this class.
-                    RaiseEvent CommandConnection(lSecConnectionID, 10002, DALRADEXCommand, oCmdResponse)
+                    RaiseEvent CommandConnection(lSecConnectionID, 10002, oTerminalCommand, oCmdResponse)
                     If oCmdResponse.Status <> 0 Then
                         Return Status_FAILED
                     End If
@@ -837,9 +837,9 @@ Public Class BaxiTCP
 
     Private Sub SetDisplayText(ByVal sDisplayText As String)
         Try
-            Dim sReceivedRefNo As String = DialogText(sDisplayText, Setting.MTMSID)
+            Dim sDialog As String = DialogText(sDisplayText, Setting.MTMSID)
             Dim oCommand As New DALRADEXCommand(1004) 'WriteScreen()
-            oCommand.Data = GeneralConvert.String2Bytes(sReceivedRefNo)
+            oCommand.Data = GeneralConvert.String2Bytes(sDialog)
             Dim cmdReponse As IMTMSResponse = Nothing
             'Send Reponse to GUI App ID
             RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, oCommand, cmdReponse)
@@ -1030,9 +1030,9 @@ Public Class BaxiTCP
 
     Private Function GetConfirmWithTimeout(ByVal sDisplayText As String, ByVal sTimeOut As String) As Boolean
         Try
-            Dim sReceivedRefNo As String = DialogSelectList_YesNoTimeout(sDisplayText, sTimeOut, Setting.MTMSID, 1, "YES", 2, "NO")
+            Dim sDialog As String = DialogSelectList_YesNoTimeout(sDisplayText, sTimeOut, Setting.MTMSID, 1, "YES", 2, "NO")
             Dim oCommand As New DALRADEXCommand(1002) 'GetResponse()
-            oCommand.Data = GeneralConvert.String2Bytes(sReceivedRefNo)
+            oCommand.Data = GeneralConvert.String2Bytes(sDialog)
             Dim cmdReponse As IMTMSResponse = Nothing
             'Send Reponse to GUI App ID
             RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, oCommand, cmdReponse)
@@ -1058,9 +1058,9 @@ Public Class BaxiTCP
 
     Private Function GetInputString(ByVal sDisplayText As String, ByRef sInput As String, ByVal iApp As Int32, ByVal inputLen As Int32, ByVal sTerminalName As String) As Int32
         Try
-            Dim sReceivedRefNo As String = DialogInput_YesNo(sDisplayText, inputLen, Setting.MTMSID, 1, GetTextByEnum(eMessages.Continue), 2, sTerminalName)
+            Dim sDialog As String = DialogInput_YesNo(sDisplayText, inputLen, Setting.MTMSID, 1, GetTextByEnum(eMessages.Continue), 2, sTerminalName)
             Dim oCommand As New DALRADEXCommand(1001)
-            oCommand.Data = GeneralConvert.String2Bytes(sReceivedRefNo)
+            oCommand.Data = GeneralConvert.String2Bytes(sDialog)
             Dim cmdReponse As IMTMSResponse = Nothing
             'Send Reponse to GUI App ID
             RaiseEvent CommandRedirect(iApp, Setting.ApplicationID, 0, oCommand, cmdReponse)
@@ -1084,9 +1084,9 @@ Public Class BaxiTCP
 
     Private Function GetConfirmMultiple(ByVal iApp As Int32, ByVal sDisplayText As String, ByVal iChoices As Int32, ByVal sMessageArray(,) As String, ByRef sSelection As String) As Boolean
         Try
-            Dim sReceivedRefNo As String = DialogSelectList_MultipleChoisesArray(sDisplayText, Setting.MTMSID, sMessageArray, iChoices)
+            Dim sDialog As String = DialogSelectList_MultipleChoisesArray(sDisplayText, Setting.MTMSID, sMessageArray, iChoices)
             Dim oCommand As New DALRADEXCommand(1002) 'GetResponse()
-            oCommand.Data = GeneralConvert.String2Bytes(sReceivedRefNo)
+            oCommand.Data = GeneralConvert.String2Bytes(sDialog)
             Dim cmdReponse As IMTMSResponse = Nothing
             'Send Reponse to GUI App ID
             RaiseEvent CommandRedirect(iApp, Setting.ApplicationID, 0, oCommand, cmdReponse)
@@ -1210,12 +1210,12 @@ Public Class BaxiTCP
 
                     Dim oTerminal As Terminal = Nothing
                     System.Threading.Thread.Sleep(Setting.ThreadConnectionListSleepTime)
-                    Dim ConnectionID As Connection
-                    For Each ConnectionID In arrConnections
+                    Dim oConnection As Connection
+                    For Each oConnection In arrConnections
                         'Loop for retries
                         Do
                             Dim sTerminalIDResponse As String = ""
-                            Dim response As IMTMSResponse = Send_Device_Attribute(ConnectionID.ConnectionID, sTerminalIDResponse)
+                            Dim response As IMTMSResponse = Send_Device_Attribute(oConnection.ConnectionID, sTerminalIDResponse)
                             ' Send_Device_Attribute returns Nothing when it throws. Reading
                             ' Status then throws, and the outer Catch ends the whole pass.
                             If response.Status = 0 Then
@@ -1230,10 +1230,10 @@ Public Class BaxiTCP
                                     ' An empty name marks the terminal for the naming prompt
                                     ' below.
                                     oTerminal.Name = ""
-                                    oTerminal.ConnectionID = ConnectionID.ConnectionID
+                                    oTerminal.ConnectionID = oConnection.ConnectionID
                                     oTerminal.Connected = True
                                     oTerminal.LastConnectionTime = Now
-                                    oTerminal.IP = ConnectionID.IP
+                                    oTerminal.IP = oConnection.IP
                                     ' DeviceAttribute True makes command 2 answer the next
                                     ' matching D message from this connection locally, once.
                                     oTerminal.DeviceAttribute = True
@@ -1241,7 +1241,7 @@ Public Class BaxiTCP
                                     arrTerminals.Add(oTerminal)
                                 Else
                                     'Update with the right values
-                                    oMatchingTerminal.ConnectionID = ConnectionID.ConnectionID
+                                    oMatchingTerminal.ConnectionID = oConnection.ConnectionID
                                     oMatchingTerminal.LastConnectionTime = Now
                                     oMatchingTerminal.Connected = True
                                     oMatchingTerminal.DeviceAttribute = True
@@ -1249,7 +1249,7 @@ Public Class BaxiTCP
                                 End If
                                 Exit Do
                             Else
-                                Log.Write("Send_Device_Attribute failed for connection: " & ConnectionID.ConnectionID & " IP: " & ConnectionID.IP & " Status: " & response.Status)
+                                Log.Write("Send_Device_Attribute failed for connection: " & oConnection.ConnectionID & " IP: " & oConnection.IP & " Status: " & response.Status)
                                 System.Threading.Thread.Sleep(100)
                                 i += 1
                             End If
@@ -1296,8 +1296,8 @@ Public Class BaxiTCP
                     ' A stored admin ready command is sent to every connection, 250 ms apart,
                     ' then cleared. Failures are only logged.
                     If bAdmReady Then
-                        For Each ConnectionID In arrConnections
-                            Send_Adm_Ready(ConnectionID.ConnectionID)
+                        For Each oConnection In arrConnections
+                            Send_Adm_Ready(oConnection.ConnectionID)
                             System.Threading.Thread.Sleep(250)
                         Next
                         bAdmReady = False

@@ -1480,7 +1480,7 @@ Public Class ECRInterface
             Dim aCounter As Integer
             Dim bError As Boolean = True
             Dim sInstallID As String
-            Dim iMessage As Boolean = True
+            Dim bWelcome As Boolean = True
             Dim oRsp As IMTMSResponse
 
             If System.IO.File.Exists(Setting.ApplicationFolder & "Install.dat") Then
@@ -1498,7 +1498,7 @@ Public Class ECRInterface
                             Return False
                         End If
 
-                        If iMessage Then
+                        If bWelcome Then
                             'Adding notification to indicate operator that installation started
                             RaiseEvent CommandRedirect(Setting.GuiAppId, Me.ApplicationID, 0, New DALRADEXCommand(1), oRsp)
                             If oRsp.Status <> 0 Then
@@ -1510,7 +1510,7 @@ Public Class ECRInterface
                                 Return False
                             End If
 
-                            iMessage = False
+                            bWelcome = False
                         End If
 
                         RaiseEvent CommandRedirect(Setting.TerminalAppId, Me.ApplicationID, 0, New DALRADEXCommand(6001), oRsp)
@@ -1529,7 +1529,7 @@ Public Class ECRInterface
                     Return False
                 End If
 
-                If iMessage Then
+                If bWelcome Then
                     'Adding notification to indicate operator that installation started
 
                     RaiseEvent CommandRedirect(Setting.GuiAppId, Me.ApplicationID, 0, New DALRADEXCommand(1), oRsp)
@@ -1542,7 +1542,7 @@ Public Class ECRInterface
                         Return False
                     End If
 
-                    iMessage = False
+                    bWelcome = False
 
                 End If
 

@@ -242,7 +242,7 @@ Public Class ECRTCP
 					Log.Write("Failed to resolve IP adrsesses: " & sHost)
 				Else
 					For Each IP As Net.IPAddress In arrIP
-						Dim oString As New ByteArray
+						Dim oAddress As New ByteArray
 						Dim arrIPBytes() As Byte = IP.GetAddressBytes
 						Dim i As Integer
 						Dim arrMirror(arrIPBytes.Length - 1) As Byte
@@ -253,8 +253,8 @@ Public Class ECRTCP
 
 						If Setting.DebugMode Then Log.Write(IP.ToString() & " : " & GeneralConvert.Bytes2Hex(arrMirror))
 
-						oString.Append(arrMirror)
-						Return New DALRADEXResponse(Status_OK, oString.ArrayGet)
+						oAddress.Append(arrMirror)
+						Return New DALRADEXResponse(Status_OK, oAddress.ArrayGet)
 					Next
 				End If
 			End If

@@ -219,7 +219,7 @@ Public Class FileRequestReader
     ''' </summary>
     Private Function MultipleLineValue(ByRef sValue As String, ByVal prefix As String)
         Dim sReaderRow As String
-        Dim sNewIRL As String
+        Dim sNewValue As String
         Try
 
             Dim stringReader As New IO.StringReader(sValue)
@@ -228,9 +228,9 @@ Public Class FileRequestReader
                 sReaderRow = stringReader.ReadLine()
                 If sReaderRow Is Nothing Then Exit Do
                 ' Give new line prefix, save value to the temporary variable
-                sNewIRL &= prefix & sReaderRow & Environment.NewLine
+                sNewValue &= prefix & sReaderRow & Environment.NewLine
             Loop
-            sValue = sNewIRL
+            sValue = sNewValue
         Catch
             Log.AppError("MultipleLineValue")
             sValue = Nothing
@@ -253,7 +253,7 @@ Public Class FileRequestReader
         iStartPos = 0
         Log.Write("Thread FilePolling started")
         Dim oDALRADEXResponse As IMTMSResponse
-        Dim sTagName, sEFTStatus As String
+        Dim sTagName, sPosId As String
         Dim sEFTToken, sTagValue As String
         Dim sLine As String
         ' The input path is fixed when the thread starts; later changes to InputPath do not affect
@@ -286,13 +286,13 @@ Public Class FileRequestReader
                         iStringLen = sLine.Substring(iStartPos).IndexOf("""")
                         If iStringLen = -1 Then
                             Log.Write("Error, closing quotation mark missing in value of 'PosId'")
-                            sEFTStatus = "00000000"
+                            sPosId = "00000000"
                         Else
-                            sEFTStatus = sLine.Substring(iStartPos, iStringLen)
+                            sPosId = sLine.Substring(iStartPos, iStringLen)
                         End If
                     Else
                         Log.Write("Error, keyword 'PosId' not found")
-                        sEFTStatus = "00000000"
+                        sPosId = "00000000"
                     End If
 
                     '=====================================================
@@ -359,7 +359,7 @@ Public Class FileRequestReader
                             '=====================================================
                             ' Write data into output file
                             '=====================================================
-                            Dim sOutputFileName As String = Setting.OutputPath & "EFT" & sEFTStatus & ".DAT"
+                            Dim sOutputFileName As String = Setting.OutputPath & "EFT" & sPosId & ".DAT"
                             ' The file is written only when its resolved directory equals the
                             ' output folder, so a PosId that contains path parts leading elsewhere
                             ' writes nothing.

@@ -933,14 +933,14 @@ ReadFirst:
                 'or it could be forwarded to GUI as it is gui messages (set custom message)
 
                 Dim oMsg As New DALRADEXCommand
-                Dim orp As IMTMSResponse
+                Dim oResponse As IMTMSResponse
                 oMsg.Command = oPck.Command
                 oMsg.Data = oPck.Data
 
-                RaiseEvent CommandRedirect(oPck.AppType, ApplicationID, 0, oMsg, orp)
+                RaiseEvent CommandRedirect(oPck.AppType, ApplicationID, 0, oMsg, oResponse)
 
                 Dim iMsgId As Integer
-                Dim sData() As Byte = MakeResponseExtentedFrame(orp.Data, orp.Status, oPck.CmdSeq)
+                Dim sData() As Byte = MakeResponseExtentedFrame(oResponse.Data, oResponse.Status, oPck.CmdSeq)
                 ' The answer gets a new message id and the same bitmask as SendCommandTunnel.
                 sData = MakeHeader(sData, -1, "00100100", iMsgId)
 

@@ -353,7 +353,7 @@ Partial Public Class Tunnel
                                 ' Get IP list
                                 Dim arrMenu(arrSortedConnections.Count - 1, 2) As String
                                 Dim iCount As Integer = 0
-                                Dim sClickConnectID As String
+                                Dim sSelectedIP As String
                                 Dim oConnection As ConnectionList
                                 ' Each pass overwrites lActiveConnection, so it ends on the last
                                 ' sorted terminal. With a single terminal that one is used without
@@ -375,12 +375,12 @@ Partial Public Class Tunnel
                                 ' command.
                                 If iCount > 1 Then
                                     ' More Then one terminal
-                                    If GetConfirmMultiple(Setting.GuiAppId, GetTextByEnum(eMessages.SelectTerminal), iCount, arrMenu, sClickConnectID) = False Then
+                                    If GetConfirmMultiple(Setting.GuiAppId, GetTextByEnum(eMessages.SelectTerminal), iCount, arrMenu, sSelectedIP) = False Then
                                         Return DALRADEXResponse.Status_FAILED
                                     Else
                                         ' GetConnectionByIP returns 0 when the selected IP is no
                                         ' longer in the sorted list.
-                                        lActiveConnection = GetConnectionByIP(sClickConnectID)
+                                        lActiveConnection = GetConnectionByIP(sSelectedIP)
                                     End If
                                 Else
                                     ' Send as it is
