@@ -353,7 +353,7 @@ Public Class BaxiTCP
             ' Set before the thread starts, because the thread loop exits at once while this
             ' is False.
             bApplicationRunning = True
-            Log.Write("Start " & [Name])
+            Log.Write("Start " & Name)
 
             ' ApplicationFolder must end with a path separator, because file names are
             ' appended to it directly. The folder name is a literal and does not follow a
@@ -395,7 +395,7 @@ Public Class BaxiTCP
             ' leave its waits and see the stop.
             bTransferAmount = False
             oConnectionList.Set()
-            Log.Write("Stop " & [Name])
+            Log.Write("Stop " & Name)
             Return True
         Catch
             Log.AppError("ServerStop")
@@ -409,7 +409,7 @@ Public Class BaxiTCP
         Try
             Select Case LCase(sSetting)
                 Case "shortname"
-                    Return [Log].ShortName
+                    Return Log.ShortName
                 Case "running"
                     Return bApplicationRunning
                 Case "applicationid"
@@ -430,9 +430,9 @@ Public Class BaxiTCP
             Select Case LCase(sSetting)
                 Case "debugmode"
                     Setting.DebugMode = oValue
-                    [Log].DebugMode = oValue
+                    Log.DebugMode = oValue
                 Case "log"
-                    [Log].TargetLog = oValue
+                    Log.TargetLog = oValue
                 Case "applicationid"
                     Me.ApplicationID = oValue
                 ' Expects the GUI application object itself. Only its ApplicationID is kept.
@@ -467,7 +467,7 @@ Public Class BaxiTCP
 #Region " Stats Handling "
     Private Function Stats2String() As String
         'Writing Application local stats
-        Dim sStats As String = [Log].Stats.StatString("Log.")
+        Dim sStats As String = Log.Stats.StatString("Log.")
         Try
             sStats &= "LastConnectionListExecuteTime: " & dLastConnectionListDateTime & vbNewLine
             sStats &= GetTerminalInfo()
@@ -494,9 +494,9 @@ Public Class BaxiTCP
             Setting.ApplicationID = iValue
             ' A non-default ID is appended to the log name, e.g. 20800 gives AppBaxiTCP.20800.
             If Setting.ApplicationID = iDefaultApplicationID Then
-                [Log].ShortName = sDefaultShortName
+                Log.ShortName = sDefaultShortName
             Else
-                [Log].ShortName = sDefaultShortName & "." & Setting.ApplicationID
+                Log.ShortName = sDefaultShortName & "." & Setting.ApplicationID
             End If
         End Set
     End Property

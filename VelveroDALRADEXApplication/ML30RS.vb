@@ -253,7 +253,7 @@ Public Class ML30RS
 
         '/// Start threads ///
         StartThreads()
-        Log.Write("Start " & [Name])
+        Log.Write("Start " & Name)
         Return True
     End Function
     ''' <summary>
@@ -268,7 +268,7 @@ Public Class ML30RS
 
         bQuit = True
 
-        Log.Write("Stop " & [Name])
+        Log.Write("Stop " & Name)
         Return True
     End Function
     Public Sub NotifyConnectionClose(ByVal sConnectioName As String, ByVal lConnectionID As Long) Implements IApplication.NotifyConnectionClose
@@ -1451,7 +1451,7 @@ ReadFirst:
     End Function
 #End Region
 
-#Region " implemented via IApplicationV2, IStatV2 "
+#Region " implemented via IApplication, IStatProvider "
 
     Private Sub oRS_Message(ByRef oSender As RSTools.RSClient, ByVal sMessage As String) Handles oRS.Message
         Log.Write(sMessage)
@@ -1535,7 +1535,7 @@ ReadFirst:
             End If
         End Set
     End Property
-    Public ReadOnly Property [Name]() As String Implements IApplication.Name
+    Public ReadOnly Property Name() As String Implements IApplication.Name
         Get
             If Setting.DebugMode Then Return sLongName & " (DebugMode)" Else Return sLongName
         End Get
@@ -1700,7 +1700,7 @@ ReadFirst:
 
 
 #End Region
-#Region " ISerting pointers "
+#Region " ISetting pointers "
 
     Private Class SettingPrivate
         Inherits SettingBase

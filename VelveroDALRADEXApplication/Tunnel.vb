@@ -121,7 +121,7 @@ Partial Public Class Tunnel
     End Class
 
 
-#Region " Terminal Interface IMTMSApplication "
+#Region " Terminal Interface IApplication "
 
     ' --------------------------------------------------------------
     ' Name: ISettings.List()
